@@ -1,0 +1,604 @@
+Imports System.IO
+Imports System.Web.UI.WebControls
+Imports Microsoft.VisualBasic
+
+Partial Public Class WebForm1
+    Inherits System.Web.UI.Page
+
+    Protected WithEvents CustomValidator1 As CustomValidator
+
+    Private Sub btnUpdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUpdate.Click
+
+        Dim sKeyName As String
+        Dim sKeyValue As String
+
+
+        sKeyName = Session("PrimaryKeyName")
+        sKeyValue = Session("Rec_ID")
+
+
+        Select Case Session("Mode")
+
+            Case "TABLE_MODE"
+
+                Dim FieldLength, FieldSize As Integer
+                Dim cmdUpdate As SqlClient.SqlCommand
+                Dim DbRn As Long
+                Dim ConStr As String
+
+
+
+                CustomValidator1.Visible = True
+
+
+                FieldLength = Session("ValueLength")
+                FieldSize = Session("FieldSize")
+
+
+                If FieldLength <= FieldSize Then
+
+                    ConStr = Session("ConnectString")
+                    Dim DbCn As New SqlClient.SqlConnection(ConStr)
+
+                    Dim sSQL, sFieldName As String
+
+
+                    sTableName = Session("Table")
+                    sFieldName = Session("UpdatedField")
+
+                    '-------------------------------------------------- Get Field Type Hashtable ------------------------------------------------------
+
+                    hshFieldType = Session("hshFieldType")
+
+                    '----------------------- Determine if the number is a string, a data type or an other type of a value ------------------------------
+
+                    Select Case hshFieldType(sKeyName)
+
+                        '------------------------------------ STRING, DATETIME, SMALLDATETIME -----------------------------------------------------------
+
+                        Case 129, 130, 135
+                            sSQL = "Update [" + sTableName + "] SET [" + sFieldName + "] = @FieldValue WHERE " + sKeyName + "='" + sKeyValue + "'"
+
+                            '------------------------------------ NUMBERS ----------------------------------------------------------------------------
+
+                        Case Else
+                            sSQL = "Update [" + sTableName + "] SET [" + sFieldName + "] = @FieldValue WHERE " + sKeyName + "=" + sKeyValue
+
+                    End Select
+
+                    '------------------------------------------------- Create a Parameterized SQL Command -------------------------------------------------
+
+                    cmdUpdate = New SqlClient.SqlCommand(sSQL, DbCn)
+
+                    '------------------------------------- Load the Command with values based on data type ------------------------------------------------
+
+                    Select Case hshFieldType(sFieldName)
+
+                        '-------------------------------- INT2 -------------------------------
+                        Case 2 ' DbType.int16
+                            cmdUpdate.Parameters.Add("@FieldValue", Convert.ToInt16(Me.txtFieldValue.Text))
+
+                            '-------------------------------- INT4 -------------------------------
+                        Case 3 'DbType.Int32
+                            cmdUpdate.Parameters.Add("@FieldValue", Convert.ToInt32(Me.txtFieldValue.Text))
+
+                            '-------------------------------- FLOAT4 -----------------------------
+                        Case 5 'DbType.Double
+                            cmdUpdate.Parameters.Add("@FieldValue", Convert.ToDouble(Me.txtFieldValue.Text))
+
+                            '-------------------------------- CURRENCY ---------------------------
+                        Case 6 'DbType.Decimal
+                            cmdUpdate.Parameters.Add("@FieldValue", Convert.ToDecimal(Me.txtFieldValue.Text))
+
+                            '-------------------------------- BIT --------------------------------
+                        Case 11 'DbType.Boolean
+                            cmdUpdate.Parameters.Add("@FieldValue", Me.chkValue.Checked)
+
+                            '-------------------------------- TINYINT ----------------------------
+                        Case 17 'DbType.Int16
+                            cmdUpdate.Parameters.Add("@FieldValue", Convert.ToInt16(Me.txtFieldValue.Text))
+
+                            '-------------------------------- INT8 -------------------------------
+                        Case 20 'DbType.Int64
+                            cmdUpdate.Parameters.Add("@FieldValue", Convert.ToInt64(Me.txtFieldValue.Text))
+
+                            '-------------------------------- DATETIME ------------
+                        Case 135
+                            cmdUpdate.Parameters.Add("@FieldValue", Convert.ToDateTime(Me.txtFieldValue.Text))
+
+                            '-------------------------------- DEFAULT (Leave as string - if your DB can convert) --------------------------------------------
+                        Case Else
+                            cmdUpdate.Parameters.Add("@FieldValue", Me.txtFieldValue.Text)
+
+                    End Select
+
+                    '-------------------------------------------------- Open the connection ------------------------------------------------------
+
+                    DbCn.Open()
+
+                    '-------------------------------------------------- Execute the Update -------------------------------------------------------
+
+                    DbRn = cmdUpdate.ExecuteNonQuery()
+                    If DbRn <> 1 Then
+                        Response.Write("<script>alert('(4) ERROR: Updating Record!')</script>")
+                    End If
+
+                    DbCn.Close()
+
+                    '-------------------------------------------------- Repopulate the Grid ---------------------------------------------------------
+
+                    GetDetails(sTableName, sKeyValue)
+
+                End If
+
+                '-------------------------------------------------- Reset the page buttons ------------------------------------------------------
+
+                Datagrid2.Visible = True
+                txtFieldValue.Visible = False
+                chkValue.Visible = False
+                btnCancel.Visible = False
+                btnUpdate.Visible = False
+                btnGrid.Visible = True
+
+
+            Case "LOOKUP_MODE"
+
+                Dim objLabel2 As Label
+                Dim objList As DropDownList
+                Dim sConStr, sKey, sTemp3 As String
+                Dim sTemp2, sTemp As String
+                Dim i As Integer
+                Dim dt As DataTable
+                Dim cn2 As SqlClient.SqlConnection
+                Dim cmdSelect As SqlClient.SqlCommand
+                Dim result As SqlClient.SqlDataReader
+                Dim newText As String
+                Dim chkbox As CheckBox
+                Dim fvalue As TextBox
+
+                Dim valueTime As DateTime
+                Dim ex As Exception
+
+                Dim lookupKey As String
+                Dim LookupHash As Hashtable
+                Dim ConName As String
+                Dim sqlParams As New Hashtable
+
+                lookupKey = sKeyName.Substring(sKeyName.IndexOf(".") + 2) 'Extract only the look-up key part
+                lookupKey = lookupKey.Remove(lookupKey.Length - 1, 1)
+                '------------------------------------------ Create Connection -----------------------------------------------------------
+
+                sConStr = Session("ConnectString")
+
+                cn2 = New SqlClient.SqlConnection(sConStr)
+                LookupHash = New Hashtable
+                '--------------------------------------------- Get Values for 1st SQL statement -----------------------------------------
+                For i = 0 To drpSelectedFields2.Items.Count - 1 'Select all looked-up tables
+                    If Not drpSelectedFields2.Items(i).Text.StartsWith("[" & Session("BaseTable")) Then
+                        '---------------------------------------------------- Get corresponding field -----------------------------------------------------------
+                        objList = CType(Page.FindControl("objBox" + i.ToString), DropDownList)
+                        sTemp3 = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf("]") + 1)
+                        ConName = drpSelectedFields2.Items(i).Value.Substring(drpSelectedFields2.Items(i).Value.IndexOf("]") + 2)
+
+                        '-------------------------------------------------- Open the connection and get table name ---------------------------------------
+                        cn.ConnectionString = Session("ConnectString2")
+                        cn.Open()
+                        dt = cn.GetOleDbSchemaTable(System.Data.OleDb.OleDbSchemaGuid.Primary_Keys, New Object() {sDatabase, "dbo", sTemp3})
+
+                        '------------------------------------------------- Extract data ------------------------------------------------------
+
+                        If dt.Rows.Count > 0 Then
+                            Dim pkname As Object = dt.Rows(0).Item(3).ToString
+                            Dim selectedText As String = CType(objList, ListControl).Items(objList.SelectedIndex).Text
+                            Dim selectedValue As String = CType(objList, ListControl).SelectedValue.Replace("'", "''")
+
+
+                            sSQL = "SELECT [" & pkname & "] FROM " & sTemp3 & " WHERE " & ConName & "='" & selectedValue & "'"
+                            cmdSelect = New SqlClient.SqlCommand(sSQL, cn2)
+                            cmdSelect.CommandType = CommandType.Text
+                            cn2.Open()
+                            result = cmdSelect.ExecuteReader
+                            result.Read()
+                            LookupHash.Item(sTemp3) = result.Item(0)
+                            cn2.Close()
+
+                            '------------------------------------ Print an error message if table doesn't have a primary key ------------------------
+
+                        Else
+                            Response.Write("<script>alert('(2) ERROR: Lookup table does not have a primary key!')</script>")
+
+                        End If
+
+                        cn.Close()
+                    End If
+
+                Next
+
+                '------------------------------------------ Construct the update command -----------------------------------------------------------
+                sSQL = "UPDATE [" + CStr(Session("BaseTable")) + "] SET "
+
+                For i = 0 To drpSelectedFields2.Items.Count - 1 'Select all fields in the datagrid
+                    '---------------------------------------------------- Get corresponding field -----------------------------------------------------------
+                    objLabel2 = CType(Page.FindControl("objLabel" + i.ToString), Label)
+                    If drpSelectedFields2.Items(i).Value.IndexOf("] ON [") = -1 Then
+                        '----------------------------------------------------- Get the text from the Grid -------------------------------------------------------
+
+                        Select Case hshFieldType(objLabel2.Text)
+
+                            Case 11 ' In case of data type bit...
+                                Try
+                                    chkbox = CType(Page.FindControl("objBox" + i.ToString), CheckBox)
+                                    sSQL = sSQL + "[" + objLabel2.Text + "]=" + CStr(Convert.ToDecimal(chkbox.Checked)) + ","
+                                Catch ex
+                                    If ex.Message <> "Object reference not set to an instance of an object." Then
+                                        Response.Write("<script>alert('(1) UNKNOWN ERROR!')</script>")
+                                    End If
+                                End Try
+
+                            Case Else
+
+                                Try
+                                    fvalue = CType(Page.FindControl("objBox" + i.ToString), TextBox)
+
+
+                                    If objLabel2.Text <> lookupKey And fvalue.Text <> "" Then
+                                        sSQL = sSQL + "[" + objLabel2.Text + "]="
+
+                                        '------------------------------- The value is passed to the command as a parameter --------------------------------------------
+                                        newText = fvalue.Text
+
+                                        Select Case hshFieldType(objLabel2.Text)
+
+                                            '----------------------------------- STRING, DATETIME, SMALLDATETIME -----------------------------------------------------------
+
+                                            Case 129, 130, 135
+                                                sSQL = sSQL + "@p" + i.ToString + ","
+                                                sqlParams("@p" + i.ToString) = newText
+
+                                                If hshFieldType(objLabel2.Text) = 135 Then
+                                                    Try
+                                                        valueTime = CDate(newText)
+                                                    Catch ex
+                                                        Response.Write("<script>alert('(3) ERROR: Invalid " + Chr(34) + objLabel2.Text + Chr(34) + "!')</script>")
+                                                        Exit Sub
+
+                                                    End Try
+                                                End If
+
+                                                '----------------------------------- BIT ---------------------------------------------------------------------------------------
+                                            Case 11
+                                                Me.sSQL = Me.sSQL + "[" + objLabel2.Text + "]=" + fvalue.Text
+
+                                                '----------------------------------- NUMBERS -----------------------------------------------------------------------------------
+                                            Case Else
+                                                sSQL = sSQL + "@p" + i.ToString + ","
+                                                sqlParams("@p" + i.ToString) = newText
+
+                                        End Select
+                                    End If
+
+
+                                Catch ex
+                                    If ex.Message <> "Object reference not set to an instance of an object." Then
+                                        Response.Write("<script>alert('(2) UNKNOWN ERROR!')</script>")
+                                    End If
+
+                                End Try
+
+                        End Select
+                    Else
+                        '------------------------------- Parse the values -------------------------------------------
+                        For Each sKey In LookupHash.Keys
+                            sTemp3 = drpSelectedFields2.Items(i).Value.Substring(drpSelectedFields2.Items(i).Value.IndexOf(",") + 1)
+                            sTemp3 = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf(" ON "))
+                            sTemp2 = drpSelectedFields2.Items(i).Value.Substring(drpSelectedFields2.Items(i).Value.IndexOf("=") + 1)
+                            sTemp = sTemp2.Substring(sTemp2.IndexOf(".") + 1)
+                            sTemp = sTemp.Remove(0, 1)
+                            sTemp = sTemp.Remove(sTemp.Length - 1, 1)
+
+                            If sKey = sTemp3 Then
+                                sSQL = sSQL + drpSelectedFields2.Items(i).Text.Substring(drpSelectedFields2.Items(i).Text.IndexOf(".") + 1) + "="
+                                newText = LookupHash.Item(sKey)
+
+
+                                '----------------------------------- Handle nvarchar fields ------------------------------------------------------------------------------------------------
+                                If hshFieldType(sTemp) = 130 Then
+                                    newText = newText.Replace("'", "''")
+                                    sSQL = sSQL + "'" + newText + "',"
+                                Else
+                                    sSQL = sSQL + newText + ","
+                                End If
+
+                            End If
+                        Next
+
+                    End If
+
+                Next
+
+
+                If sSQL.EndsWith(",") Then
+                    sSQL = sSQL.Remove(sSQL.Length - 1, 1)
+
+                End If
+
+                '----------------------- Determine if the number is a string, a data type or an other type of a value ------------------------------
+
+                Select Case hshFieldType(lookupKey)
+
+                    '------------------------------------ STRING, DATETIME, SMALLDATETIME -----------------------------------------------------------
+
+                    Case 129, 130, 135
+                        sSQL = sSQL + " WHERE " + lookupKey + "='" + sKeyValue + "'"
+
+                        '------------------------------------ NUMBERS ----------------------------------------------------------------------------
+
+                    Case Else
+                        sSQL = sSQL + " WHERE " + lookupKey + "=" + sKeyValue
+
+                End Select
+
+                '------------------------------------------------- Save to table -----------------------------------------------------------------
+                Dim cmdUpdate As SqlClient.SqlCommand
+                cmdUpdate = New SqlClient.SqlCommand(sSQL, cn2)
+                Dim sqlParam As DictionaryEntry
+                For Each sqlParam In sqlParams
+                    cmdUpdate.Parameters.Add(CStr(sqlParam.Key), sqlParam.Value)
+                Next
+
+                cn2.Open()
+
+                i = cmdUpdate.ExecuteNonQuery
+
+                Session("Operation") = Nothing
+
+                If i = 1 Then
+                    Response.Redirect("Main.aspx")
+                Else
+                    Response.Write("<script>alert('(4) ERROR: Updating Record!')</script>")
+                End If
+
+                cn2.Close()
+
+                Session("Operation") = Nothing
+
+        End Select
+
+    End Sub
+
+    Private Sub btnCopy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCopy.Click
+
+        Dim sConStr As String = Session("ConnectString")
+        Dim cn2 As New SqlClient.SqlConnection(sConStr)
+        Dim cmdSelect As SqlClient.SqlCommand
+        Dim dt As DataTable
+        Dim result As SqlClient.SqlDataReader
+
+        Dim Main_key, Main_id As String
+
+
+        '--------------------------------------- Get Table name ----------------------------------------
+
+        Main_key = Session("PrimaryKeyName")
+        Main_id = Main_key.Substring(Main_key.IndexOf(".") + 2) 'Extract only the look-up key part
+        Main_id = Main_id.Remove(Main_id.Length - 1, 1)
+
+        '------------------------------------------------- Retrieve Lookup Entries -----------------------------------------------------------------
+
+        Dim newText As String
+        Dim LookupHash As New Hashtable
+        Dim i As Integer
+        Dim objLabel2 As Label
+        Dim objList As DropDownList
+        Dim ConName As String
+        Dim sTemp3 As String
+
+        For i = 0 To drpSelectedFields2.Items.Count - 1 'Select all looked-up tables
+            If Not drpSelectedFields2.Items(i).Text.StartsWith("[" & Session("BaseTable")) Then
+
+                '---------------------------------------------------- Get corresponding field -----------------------------------------------------------
+                objList = CType(Page.FindControl("objBox" + i.ToString), DropDownList)
+                sTemp3 = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf("]") + 1)
+                ConName = drpSelectedFields2.Items(i).Value.Substring(drpSelectedFields2.Items(i).Value.IndexOf("]") + 2)
+
+                '-------------------------------------------------- Open the connection and get table name ---------------------------------------
+                cn.ConnectionString = Session("ConnectString2")
+                cn.Open()
+                dt = cn.GetOleDbSchemaTable(System.Data.OleDb.OleDbSchemaGuid.Primary_Keys, New Object() {sDatabase, "dbo", sTemp3})
+
+
+                '------------------------------------------------- Extract data ------------------------------------------------------
+
+                If dt.Rows.Count > 0 Then
+                    Dim pkname As Object = dt.Rows(0).Item(3).ToString
+                    Dim selectedText As String = CType(objList, ListControl).Items(objList.SelectedIndex).Text
+                    Dim selectedValue As String = CType(objList, ListControl).SelectedValue.Replace("'", "''")
+
+
+                    sSQL = "SELECT [" & pkname & "] FROM " & sTemp3 & " WHERE " & ConName & "='" & selectedValue & "'"
+                    cmdSelect = New SqlClient.SqlCommand(sSQL, cn2)
+                    cmdSelect.CommandType = CommandType.Text
+                    cn2.Open()
+                    result = cmdSelect.ExecuteReader
+                    result.Read()
+                    LookupHash.Item(sTemp3) = result.Item(0)
+                    cn2.Close()
+
+                    '------------------------------------ Print an error message if table doesn't have a primary key ------------------------
+
+                Else
+                    Response.Write("<script>alert('(6) ERROR: Lookup table does not have a primary key!')</script>")
+
+                End If
+
+                cn.Close()
+            End If
+
+        Next
+
+        Dim key, sTemp5 As String
+        Dim FieldNames As String
+        Dim FieldValues As String
+        Dim FieldDimension As Integer
+        Dim fvalue As TextBox
+        Dim FieldType As Integer
+        Dim chkbox As CheckBox
+        Dim valueTime As DateTime
+        Dim sqlParams As New Hashtable
+
+        '--------------------------------------------- Get Names and Values ------------------------------------------
+
+        For i = 0 To drpSelectedFields2.Items.Count - 1 'Select all fields in the datagrid
+            '---------------------------------------------------- Get corresponding field -----------------------------------------------------------
+            objLabel2 = CType(Page.FindControl("objLabel" + i.ToString), Label)
+            If drpSelectedFields2.Items(i).Value.IndexOf("] ON [") = -1 Then
+                '----------------------------------------------------- Get the text from the Grid -------------------------------------------------------
+
+                Select Case hshFieldType(objLabel2.Text)
+
+                    Case 11 ' In case of data type bit...
+                        Try
+                            chkbox = CType(Page.FindControl("objBox" + i.ToString), CheckBox)
+                            newText = chkbox.Text.Replace("'", "''")
+
+                            FieldNames = FieldNames + "[" + objLabel2.Text + "],"
+                            FieldValues = FieldValues + CStr(Convert.ToDecimal(chkbox.Checked)) + ","
+
+                        Catch ex As Exception
+                            If ex.Message <> "Object reference not set to an instance of an object." Then
+                                Response.Write("<script>alert('(1) UNKNOWN ERROR!')</script>")
+                            End If
+                        End Try
+
+                    Case Else
+
+                        Try
+                            fvalue = CType(Page.FindControl("objBox" + i.ToString), TextBox)
+
+
+                            If fvalue.Text <> "" Then
+                                newText = fvalue.Text
+
+                                If Main_id <> objLabel2.Text Then
+                                    FieldNames = FieldNames + "[" + objLabel2.Text + "],"
+
+                                    Select Case hshFieldType(objLabel2.Text)
+                                        '-------------------------------------------- CHAR AND VARCHAR -------------------------------------------------------
+                                        Case 129, 130, 135
+                                            GetFieldTypeAndSize(Session("BaseTable"), objLabel2.Text, FieldType, FieldDimension)
+                                            If newText.Length >= FieldDimension Then newText = newText.Substring(0, FieldDimension)
+
+                                            FieldValues = FieldValues + "@p" + i.ToString + ","
+                                            sqlParams("@p" + i.ToString) = newText
+
+                                            If hshFieldType(objLabel2.Text) = 135 Then
+                                                Try
+                                                    valueTime = CDate(newText)
+                                                Catch ex As Exception
+                                                    Response.Write("<script>alert('(5) ERROR: Invalid " + Chr(34) + objLabel2.Text + Chr(34) + "!')</script>")
+                                                    Exit Sub
+
+                                                End Try
+                                            End If
+
+                                        Case Else
+                                            FieldValues = FieldValues + "@p" + i.ToString + ","
+                                            sqlParams("@p" + i.ToString) = newText
+                                    End Select
+                                End If
+                            End If
+
+
+                        Catch ex As Exception
+                            If ex.Message <> "Object reference not set to an instance of an object." Then
+                                Dim filepath As String
+                                Dim wr As StreamWriter
+
+                                filepath = Server.MapPath("Error.dat")
+
+                                wr = File.CreateText(filepath)
+                                wr.WriteLine(lblSQL.Text)
+                                wr.WriteLine(ex.Message)
+                                wr.Close()
+
+                                filepath = filepath.Replace("\", "\\")
+                                Response.Write("<script>alert('(15) ERROR: Problem with SQL execution. Please send the file " + Chr(34) + filepath + Chr(34) + " for analysis!')</script>")
+
+                            End If
+
+                        End Try
+                End Select
+            Else
+                '------------------------------- Parse the values -------------------------------------------
+                For Each key In LookupHash.Keys
+                    Dim posEnd, posStart As Integer
+                    posEnd = drpSelectedFields2.Items(i).Value.IndexOf(" ON ")
+                    posStart = drpSelectedFields2.Items(i).Value.IndexOf("=")
+                    sTemp5 = drpSelectedFields2.Items(i).Value.Substring(drpSelectedFields2.Items(i).Value.IndexOf(",") + 1)
+                    sTemp5 = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf(" ON "))
+
+
+                    sTemp3 = drpSelectedFields2.Items(i).Value.Substring(posEnd + 4, posStart - posEnd - 4)
+                    sTemp3 = sTemp3.Substring(sTemp3.IndexOf(".") + 1)
+                    ConName = sTemp3.Substring(sTemp3.IndexOf(".") + 1)
+                    ConName = ConName.Remove(0, 1)
+                    ConName = ConName.Remove(ConName.Length - 1, 1)
+
+                    If key = sTemp5 Then
+                        FieldNames = FieldNames + sTemp3 + ","
+                        newText = LookupHash.Item(key)
+
+                        '----------------------------------- Handle nvarchar fields ------------------------------------------------------------------------------------------------
+                        If hshFieldType(ConName) = 130 Then
+                            newText = newText.Replace("'", "''")
+                            FieldValues = FieldValues + "'" + newText + "',"
+                        Else
+                            FieldValues = FieldValues + newText + ","
+                        End If
+
+                    End If
+                Next
+            End If
+        Next
+
+        FieldNames = FieldNames.Remove(FieldNames.Length - 1, 1)
+        FieldValues = FieldValues.Remove(FieldValues.Length - 1, 1)
+        sSQL = "INSERT [" + CStr(Session("BaseTable")) + "] (" + FieldNames + ") VALUES (" + FieldValues + ")"
+
+
+        Dim cmdUpdate As SqlClient.SqlCommand
+        cmdUpdate = New SqlClient.SqlCommand(sSQL, cn2)
+        Dim sqlParam As DictionaryEntry
+        For Each sqlParam In sqlParams
+            cmdUpdate.Parameters.Add(CStr(sqlParam.Key), sqlParam.Value)
+        Next
+
+        cn2.Open()
+        Try
+            i = cmdUpdate.ExecuteNonQuery
+            Response.Redirect("Main.aspx")
+
+        Catch ex As Exception
+            Dim filepath As String
+            Dim wr As StreamWriter
+
+            filepath = Server.MapPath("Error.dat")
+
+            wr = File.CreateText(filepath)
+            wr.WriteLine(sSQL)
+            wr.WriteLine(ex.Message)
+            wr.Close()
+
+            filepath = filepath.Replace("\", "\\")
+            Response.Write("<script>alert('(9) ERROR: Updating Record! Please send the file " + Chr(34) + filepath + Chr(34) + " for analysis!')</script>")
+
+        Finally
+            cn2.Close()
+            Session("Operation") = Nothing
+
+        End Try
+        Session("Operation") = Nothing
+
+    End Sub
+
+End Class
