@@ -47,6 +47,7 @@ Partial Public Class WebForm1
                         lTrialElapsed = 30 - DateDiff(DateInterval.Day, dtFirstVisit, DateTime.Now)
                         If lTrialElapsed < 0 Then
                             bResult = False
+                            Session.Item("FirstLoad") = Nothing
                         Else
                             '   Display remaining days of trial period
                             Response.Write("<script>alert('" + lTrialElapsed.ToString + " days remained!')</script>")
