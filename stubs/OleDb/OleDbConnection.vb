@@ -74,7 +74,7 @@ Namespace Global.System.Data.OleDb
             For Each sName As String In sNames
                 dt.Columns.Add(sName, GetType(Object))
             Next
-            dt.Columns("DATA_TYPE").DataType = GetType(Integer)
+            If dt.Columns.Contains("DATA_TYPE") Then dt.Columns("DATA_TYPE").DataType = GetType(Integer)
             Using dr As SqlDataReader = oCmd.ExecuteReader()
                 While dr.Read()
                     Dim row As DataRow = dt.NewRow()
