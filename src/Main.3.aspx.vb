@@ -433,6 +433,7 @@ Partial Public Class WebForm1
         Session("Database") = sDatabase
 
         GetTables()
+        If drpTables.Items.Count = 0 Then Exit Sub
         GetFields(drpTables.Items(0).ToString)
 
         sSQL = "SELECT * FROM [" + drpTables.Items(0).ToString + "]"

@@ -438,6 +438,8 @@ Partial Public Class WebForm1
 
         Try
             DataGrid1.DataBind()
+            ' Mono's DataGrid shows an empty page where .NET's raises this error for a page index past the last page.
+            If DataGrid1.CurrentPageIndex > 0 And DataGrid1.CurrentPageIndex >= DataGrid1.PageCount Then Throw New HttpException("Invalid CurrentPageIndex value. It must be >= 0 and < the PageCount.")
         Catch ex As Exception
             Dim sError As String
             Dim file_config As IO.StreamWriter

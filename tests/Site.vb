@@ -169,7 +169,7 @@ Public Class Browser
 
     ' Clicks the n-th link (0-based) with this text, e.g. a grid row's Edit or a pager number, with txtId set as the row's onclick sets it.
     Public Function ClickLink(ByVal sText As String, Optional ByVal nIndex As Integer = 0, Optional ByVal sId As String = Nothing) As Page
-        Dim oMatch As Match = Regex.Matches(Last.Html, "__doPostBack\('([^']*)','([^']*)'\)""[^>]*>" & Regex.Escape(sText) & "</a>")(nIndex)
+        Dim oMatch As Match = Regex.Matches(WebUtility.HtmlDecode(Last.Html), "__doPostBack\('([^']*)','([^']*)'\)""[^>]*>" & Regex.Escape(sText) & "</a>")(nIndex)
         Return Click(oMatch.Groups(1).Value, New Dictionary(Of String, String) From {{"txtId", sId}}, oMatch.Groups(2).Value, True)
     End Function
 End Class

@@ -13,10 +13,29 @@ Public Class TableModeTests
         oBrowser = New Browser(site)
     End Sub
 
+    Private Shared Function Values(ByVal ParamArray sPairs As String()) As Dictionary(Of String, String)
+        Dim oValues As New Dictionary(Of String, String)
+        For i As Integer = 0 To sPairs.Length - 1 Step 2
+            oValues(sPairs(i)) = sPairs(i + 1)
+        Next
+        Return oValues
+    End Function
+
+    ' Connects, then opens the setup panel and picks a table there.
+    Private Function OpenTable(ByVal sTable As String) As Page
+        oSite.Connect(oBrowser)
+        oBrowser.Click("btnSetup")
+        Return oBrowser.Change("drpTables", sTable)
+    End Function
+
+    ' The first cell of each data row (the pager row left out).
+    Private Shared Function Column(ByVal oPage As Page, ByVal nCell As Integer) As List(Of String)
+        Return oPage.Rows("DataGrid1").Skip(1).Where(Function(r) r.Count > 2).Select(Function(r) r(nCell)).ToList()
+    End Function
+
     <Fact>
     Public Sub ConnectReadsTablesWritesSettingsAndShowsTheFirstTable()
         Dim oPage As Page = oSite.Connect(oBrowser)
-        File.WriteAllText("/tmp/t1.html", oPage.Html)
         Assert.Empty(oPage.Alerts())
         Assert.Equal("Table Mode [Categories]", oPage.Text("lblMode"))
         Assert.Equal("5 records", oPage.Text("lblNumRecs"))
@@ -24,5 +43,38 @@ Public Class TableModeTests
         Dim sConfig As String() = File.ReadAllLines(Path.Combine(oSite.Web, "MobileWebDB_SQLServer.cfg"))
         Assert.Equal({"TABLE_MODE", "127.0.0.1," & oSite.SqlPort, "Northwind", "sa", ""}, sConfig.Take(5))
         Assert.Equal({"CategoryID", "CategoryName", "Description"}, File.ReadAllLines(Path.Combine(oSite.Web, "Categories.dat")))
+    End Sub
+
+    <Fact>
+    Public Sub ConfigScreenHasItsDefaultsAndAWrongPasswordIsRefused()
+        oSite.ClearSettings()
+        Dim oPage As Page = oBrowser.Open()
+        Assert.Equal({"(local)", "Northwind", "sa", "5"}, {"txtServerName", "txtDatabase", "txtUserName", "txtPageSize"}.Select(Function(s) oPage.Form()(s)))
+        oPage = oBrowser.Click("btnChangeDB", Values("txtServerName", "127.0.0.1," & oSite.SqlPort, "txtPassword", "wrong"))
+        Assert.StartsWith("Error opening database connection.", oPage.Alerts().Single())
+        Assert.True(oPage.Has("pnlDBConnect"))
+        Assert.False(oPage.Has("DataGrid1"))
+    End Sub
+
+    <Fact>
+    Public Sub BrowsePagesThroughTheRecordsAndFormatsCellsByType()
+        OpenTable("Products")
+        Dim oPage As Page = oBrowser.Click("btnSetup")
+        Assert.Equal("8 records", oPage.Text("lblNumRecs"))
+        Assert.Equal("Table Mode [Products]", oPage.Text("lblMode"))
+        Assert.Equal({"1", "2", "3", "4", "5"}, Column(oPage, 2))
+        Assert.Equal({"1", "2", "3", "4", "5"}, Column(oBrowser.Click("btnPrevRec"), 2))
+        Assert.Equal({"6", "7", "8"}, Column(oBrowser.Click("btnNextRec"), 2))
+        Assert.Equal({"6", "7", "8"}, Column(oBrowser.Click("btnNextRec"), 2))
+        Assert.Equal({"1", "2", "3", "4", "5"}, Column(oBrowser.Click("btnFirstRec"), 2))
+        Assert.Equal({"6", "7", "8"}, Column(oBrowser.Click("btnLastRec"), 2))
+        Assert.Equal({"1", "2", "3", "4", "5"}, Column(oBrowser.ClickLink("1"), 2))
+        Assert.Equal({"6", "7", "8"}, Column(oBrowser.ClickLink("2"), 2))
+
+        OpenTable("Orders")
+        oBrowser.Click("btnSelectAll")
+        oPage = oBrowser.Click("btnQuery")
+        Assert.Equal({"Delete", "Edit", "10248", "ALFKI", "7/4/1996", "Berlin", "$32.38", "0.00", "12.5", "4000000000001"},
+                     oPage.Rows("DataGrid1")(1).Take(10))
     End Sub
 End Class
