@@ -77,4 +77,45 @@ Public Class TableModeTests
         Assert.Equal({"Delete", "Edit", "10248", "ALFKI", "7/4/1996", "Berlin", "$32.38", "0.00", "12.5", "4000000000001"},
                      oPage.Rows("DataGrid1")(1).Take(10))
     End Sub
+
+    <Fact>
+    Public Sub SetupChoosesTablesFieldsSortFilterAndPageSizeAndAReloadRestoresThem()
+        oSite.Connect(oBrowser)
+        Dim oPage As Page = oBrowser.Click("btnSetup")
+        Assert.Equal({"Categories", "Customers", "Orders", "Products"}, oPage.Options("drpTables"))
+        oPage = oBrowser.Change("chkShowPrimary", Nothing)
+        Assert.Contains("EventLog", oPage.Options("drpTables"))
+        oPage = oBrowser.Change("chkShowPrimary", "on")
+        Assert.DoesNotContain("EventLog", oPage.Options("drpTables"))
+
+        oBrowser.Click("Button3")
+        Assert.Equal("Primary key must be included!", oBrowser.Click("btnQuery").Alerts().Single())
+        oBrowser.Click("btnSelectField", Values("drpColumns", "CategoryID"))
+        Assert.Equal("Must select at least 1 field besides primary key field!", oBrowser.Click("btnQuery").Alerts().Single())
+        Assert.Equal("""CategoryID"" has already been selected!", oBrowser.Click("btnSelectField", Values("drpColumns", "CategoryID")).Alerts().Single())
+        oPage = oBrowser.Click("btnSelectField", Values("drpColumns", "CategoryName"))
+        Assert.Equal({"CategoryID", "CategoryName"}, oPage.Options("drpSelectedFields"))
+        oPage = oBrowser.Click("btnQuery", Values("drpSortField", "CategoryName", "drpSelectedFields", "CategoryName",
+                                                  "drpOperator", "begins with", "txtCriteria", "con"))
+        Assert.Equal({"Delete", "Edit", "1", "Beverages"}, oPage.Rows("DataGrid1")(1))
+        Assert.Equal({"Beverages", "Condiments", "Confections", "Dairy Products", "Seafood"}, Column(oPage, 3))
+
+        oBrowser.Click("btnSetup")
+        Assert.Equal("2 records", oBrowser.Click("btnFilter").Text("lblNumRecs"))
+        Assert.Equal({"Condiments", "Confections"}, Column(oBrowser.Click("btnSetup"), 3))
+        oBrowser.Click("btnSetup")
+        For Each oCase In {({"ends with", "TS"}, 2), ({"contains", "ON"}, 2), ({"=", "seafood"}, 1)}
+            Assert.Equal(oCase.Item2 & " records", oBrowser.Click("btnFilter", Values("drpOperator", oCase.Item1(0), "txtCriteria", oCase.Item1(1))).Text("lblNumRecs"))
+        Next
+        Assert.Equal("5 records", oBrowser.Change("chkNoFilter", "on").Text("lblNumRecs"))
+        oBrowser.Click("btnFilter", Values("drpOperator", "begins with", "txtCriteria", "con"))
+        oPage = oBrowser.Click("btnChangePageSize", Values("txtPageSize", "1"))
+
+        Assert.Equal({"Condiments"}, Column(oPage, 3))
+        Assert.Equal("2 records", oPage.Text("lblNumRecs"))
+        oPage = oBrowser.Click("btnSetup")
+        Assert.Equal({"Categories", "CategoryName", "begins with", "con", "CategoryName", "1"},
+                     {"drpTables", "drpSelectedFields", "drpOperator", "txtCriteria", "drpSortField", "txtPageSize"}.Select(Function(s) oPage.Form()(s)))
+        Assert.Equal({"CategoryID", "CategoryName"}, oPage.Options("drpSelectedFields"))
+    End Sub
 End Class
