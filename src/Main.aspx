@@ -44,16 +44,18 @@
 
     <asp:Button ID="btnGrid" runat="server" CssClass="abs" style="left:0px;top:20px" Text="Back" Visible="False" />
     <asp:DataGrid ID="Datagrid2" runat="server" CssClass="abs" style="left:0px;top:50px" CellPadding="3" BorderWidth="1"
-        Visible="False" OnEditCommand="Datagrid2_EditCommand">
+        Visible="False" OnEditCommand="Datagrid2_EditCommand" AutoGenerateColumns="False">
         <Columns>
             <asp:ButtonColumn Text="Edit" CommandName="Edit" />
+            <asp:BoundColumn DataField="Field Name" HeaderText="Field Name" ReadOnly="True" />
+            <asp:BoundColumn DataField="Field Value" HeaderText="Field Value" ReadOnly="True" />
         </Columns>
     </asp:DataGrid>
     <asp:Button ID="btnUpdate" runat="server" CssClass="abs" style="left:3px;top:20px" Text="Update" Visible="False" />
     <asp:Button ID="btnCancel" runat="server" CssClass="abs" style="left:70px;top:20px" Text="Cancel" Visible="False" CausesValidation="False" />
     <asp:Button ID="btnCopy" runat="server" CssClass="abs" style="left:140px;top:0px" Text="Copy" Visible="False" />
     <asp:CustomValidator ID="CustomValidator1" runat="server" CssClass="abs" style="left:70px;top:3px;color:red"
-        ControlToValidate="txtFieldValue" />
+        ControlToValidate="txtFieldValue" ValidateEmptyText="True" />
     <asp:TextBox ID="txtFieldValue" runat="server" CssClass="abs" style="left:3px;top:50px" Width="400px" Visible="False" />
     <asp:CheckBox ID="chkValue" runat="server" CssClass="abs" style="left:3px;top:50px" Visible="False" />
 
@@ -122,7 +124,7 @@
             </asp:DropDownList>
             <asp:Button ID="btnCriteria" runat="server" Text="Add Criteria" />
             <asp:Button ID="Button1" runat="server" Text="Clear" /></div>
-        <div><asp:TextBox ID="txtCriteriaBox" runat="server" TextMode="MultiLine" Rows="3" Width="740px" /></div>
+        <div><asp:TextBox ID="txtCriteriaBox" runat="server" Width="740px" /></div>
         <div><asp:CheckBox ID="chkSortField" runat="server" Text="Sort by:" />
             <asp:DropDownList ID="drpSortField2" runat="server" />
             <asp:CheckBox ID="chkGoToLast" runat="server" Text="Go to last page" /></div>

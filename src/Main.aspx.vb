@@ -514,6 +514,7 @@ Partial Public Class WebForm1
                 chkValue.Style.Add("LEFT", "3px")
                 chkValue.Visible = True
                 txtFieldValue.Visible = False
+                txtFieldValue.Text = ""
 
             Else
 
@@ -530,6 +531,7 @@ Partial Public Class WebForm1
 
             btnUpdate.Visible = True
             btnCancel.Visible = True
+            CustomValidator1.Visible = True
 
         End If
 

@@ -395,11 +395,11 @@ Partial Public Class WebForm1
             Session("PrimaryKeyOrdinal") = 0
             drpSelectedFields.Items.Add(sPrimaryKeyName)
             nColumn = 0
-            Do While Me.hshFieldType(Me.drpColumns.Items(nColumn).Text) = 12 Or Me.hshFieldType(Me.drpColumns.Items(nColumn).Text) = 72 Or Me.hshFieldType(Me.drpColumns.Items(nColumn).Text) = 128
+            Do While Me.hshFieldType(Me.drpColumns.Items(nColumn).Text) = 12 Or Me.hshFieldType(Me.drpColumns.Items(nColumn).Text) = 72 Or Me.hshFieldType(Me.drpColumns.Items(nColumn).Text) = 128 Or Me.drpColumns.Items(nColumn).Text = sPrimaryKeyName
                 nColumn = nColumn + 1
             Loop
             Dim ValueIfNotFound As System.Web.UI.WebControls.ListItem
-            For I = 0 To Me.drpColumns.Items.Count - 1
+            For I = nColumn To Me.drpColumns.Items.Count - 1
                 ValueIfNotFound = Me.drpSelectedFields.Items.FindByText(Me.drpColumns.Items(I).Text)
                 If ValueIfNotFound Is Nothing Then
                     drpSelectedFields.Items.Add(Me.drpColumns.Items(I).Text)

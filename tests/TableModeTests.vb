@@ -118,4 +118,73 @@ Public Class TableModeTests
                      {"drpTables", "drpSelectedFields", "drpOperator", "txtCriteria", "drpSortField", "txtPageSize"}.Select(Function(s) oPage.Form()(s)))
         Assert.Equal({"CategoryID", "CategoryName"}, oPage.Options("drpSelectedFields"))
     End Sub
+
+    <Fact>
+    Public Sub ViewAndEditARecordFieldByField()
+        OpenTable("Products")
+        oBrowser.Click("btnSelectAll")
+        oBrowser.Click("btnQuery")
+        Dim oPage As Page = oBrowser.ClickLink("Edit", 1, "2")
+        Assert.Equal({"Edit", "ProductName", "Chang"}, oPage.Rows("Datagrid2")(2))
+        Assert.Equal({"Edit", "UnitPrice", "$19.00"}, oPage.Rows("Datagrid2")(5))
+
+        oPage = oBrowser.ClickLink("Edit", 1)
+        Assert.Equal("Chang", oPage.Form()("txtFieldValue"))
+        Assert.False(oPage.Has("Datagrid2"))
+        oPage = oBrowser.Click("btnUpdate", Values("txtFieldValue", "Chang Beer"))
+        Assert.Equal({"Edit", "ProductName", "Chang Beer"}, oPage.Rows("Datagrid2")(2))
+
+        oPage = oBrowser.ClickLink("Edit", 1)
+        oPage = oBrowser.Click("btnUpdate", Values("txtFieldValue", New String("x"c, 41)))
+        Assert.Contains("ERROR!!!  Maximum characters allowed=40; Characters entered=41", oPage.Html)
+        Assert.Equal({"Edit", "ProductName", "Chang Beer"}, oPage.Rows("Datagrid2")(2))
+        oBrowser.ClickLink("Edit", 1)
+        oPage = oBrowser.Click("btnCancel")
+        Assert.True(oPage.Has("Datagrid2"))
+
+        oPage = oBrowser.ClickLink("Edit", 7)
+        Assert.True(oPage.Has("chkValue"))
+        oPage = oBrowser.Click("btnUpdate", Values("chkValue", "on"))
+        Assert.Equal({"Edit", "Discontinued", "1"}, oPage.Rows("Datagrid2")(8))
+        Assert.Equal("Cannot edit identity column!", oBrowser.ClickLink("Edit", 0).Alerts().Single())
+
+        oPage = oBrowser.Click("btnGrid")
+        Assert.Equal({"Delete", "Edit", "2", "Chang Beer"}, oPage.Rows("DataGrid1")(2).Take(4))
+        OpenTable("Orders")
+        oBrowser.Click("btnSelectAll")
+        oBrowser.Click("btnQuery")
+        oBrowser.ClickLink("Edit", 0, "10248")
+        Assert.Equal("Cannot Edit unique_identifier field type!", oBrowser.ClickLink("Edit", 8).Alerts().Single())
+    End Sub
+
+    <Fact>
+    Public Sub DeleteARecordAfterConfirmingAndNothingWithoutARow()
+        OpenTable("Orders")
+        Dim oPage As Page = oBrowser.Click("btnSetup")
+        Assert.Contains("return confirm('Are you Sure you want to delete ""ALFKI""?');", Net.WebUtility.HtmlDecode(oPage.Html))
+        Assert.Equal("No Record Selected!", oBrowser.ClickLink("Delete", 4).Alerts().Single())
+        oPage = oBrowser.ClickLink("Delete", 4, "10252")
+        Assert.Equal("4 records", oPage.Text("lblNumRecs"))
+        Assert.DoesNotContain("10252", Column(oPage, 2))
+        Assert.Equal("No Record Selected!", oBrowser.ClickLink("Edit", 0).Alerts().Single())
+    End Sub
+
+    <Fact>
+    Public Sub AddARecordThroughTheNewRecordForm()
+        OpenTable("Customers")
+        oBrowser.Click("btnSelectAll")
+        oBrowser.Click("btnQuery")
+        Dim oPage As Page = oBrowser.Click("btnAddNew")
+        Assert.Equal({"CustomerID", "CompanyName", "ContactName", "City", "Country", "Phone"},
+                     Enumerable.Range(0, 6).Select(Function(i) oPage.Text("objLabel" & i)))
+        oPage = oBrowser.Click("btnCancel2")
+        Assert.Equal("5 records", oPage.Text("lblNumRecs"))
+        Assert.False(oPage.Has("objLabel0"))
+
+        oBrowser.Click("btnAddNew")
+        oPage = oBrowser.Click("btnAddNew", Values("objBox0", "ZOOMS", "objBox1", "Zoom O'Hara", "objBox2", "Zed", "objBox3", "Oslo", "objBox4", "Norway", "objBox5", "555"))
+        Assert.Empty(oPage.Alerts())
+        Assert.Equal("6 records", oPage.Text("lblNumRecs"))
+        Assert.Equal({"ZOOMS", "Zoom O'Hara", "Zed", "Oslo", "Norway", "555"}, oBrowser.ClickLink("2").Rows("DataGrid1")(1).Skip(2))
+    End Sub
 End Class
