@@ -95,14 +95,17 @@ Public Class TableModeTests
         Assert.Equal("""CategoryID"" has already been selected!", oBrowser.Click("btnSelectField", Values("drpColumns", "CategoryID")).Alerts().Single())
         oPage = oBrowser.Click("btnSelectField", Values("drpColumns", "CategoryName"))
         Assert.Equal({"CategoryID", "CategoryName"}, oPage.Options("drpSelectedFields"))
-        oPage = oBrowser.Click("btnQuery", Values("drpSortField", "CategoryName", "drpSelectedFields", "CategoryName",
+        Assert.Equal({"CategoryID"}, oBrowser.Click("btnRemoveField", Values("drpSelectedFields", "CategoryName")).Options("drpSelectedFields"))
+        Assert.Equal({"CategoryID", "CategoryName", "Description"}, oBrowser.Click("btnSelectAll").Options("drpSelectedFields"))
+        oBrowser.Click("btnRemoveField", Values("drpSelectedFields", "Description"))
+        oPage = oBrowser.Click("btnQuery", Values("drpSortField", "Description", "drpSelectedFields", "CategoryName",
                                                   "drpOperator", "begins with", "txtCriteria", "con"))
-        Assert.Equal({"Delete", "Edit", "1", "Beverages"}, oPage.Rows("DataGrid1")(1))
-        Assert.Equal({"Beverages", "Condiments", "Confections", "Dairy Products", "Seafood"}, Column(oPage, 3))
+        Assert.Equal({"Delete", "Edit", "4", "Dairy Products"}, oPage.Rows("DataGrid1")(1))
+        Assert.Equal({"Dairy Products", "Confections", "Seafood", "Beverages", "Condiments"}, Column(oPage, 3))
 
         oBrowser.Click("btnSetup")
         Assert.Equal("2 records", oBrowser.Click("btnFilter").Text("lblNumRecs"))
-        Assert.Equal({"Condiments", "Confections"}, Column(oBrowser.Click("btnSetup"), 3))
+        Assert.Equal({"Confections", "Condiments"}, Column(oBrowser.Click("btnSetup"), 3))
         oBrowser.Click("btnSetup")
         For Each oCase In {({"ends with", "TS"}, 2), ({"contains", "ON"}, 2), ({"=", "seafood"}, 1)}
             Assert.Equal(oCase.Item2 & " records", oBrowser.Click("btnFilter", Values("drpOperator", oCase.Item1(0), "txtCriteria", oCase.Item1(1))).Text("lblNumRecs"))
@@ -111,10 +114,10 @@ Public Class TableModeTests
         oBrowser.Click("btnFilter", Values("drpOperator", "begins with", "txtCriteria", "con"))
         oPage = oBrowser.Click("btnChangePageSize", Values("txtPageSize", "1"))
 
-        Assert.Equal({"Condiments"}, Column(oPage, 3))
+        Assert.Equal({"Confections"}, Column(oPage, 3))
         Assert.Equal("2 records", oPage.Text("lblNumRecs"))
         oPage = oBrowser.Click("btnSetup")
-        Assert.Equal({"Categories", "CategoryName", "begins with", "con", "CategoryName", "1"},
+        Assert.Equal({"Categories", "CategoryName", "begins with", "con", "Description", "1"},
                      {"drpTables", "drpSelectedFields", "drpOperator", "txtCriteria", "drpSortField", "txtPageSize"}.Select(Function(s) oPage.Form()(s)))
         Assert.Equal({"CategoryID", "CategoryName"}, oPage.Options("drpSelectedFields"))
     End Sub
@@ -186,5 +189,13 @@ Public Class TableModeTests
         Assert.Empty(oPage.Alerts())
         Assert.Equal("6 records", oPage.Text("lblNumRecs"))
         Assert.Equal({"ZOOMS", "Zoom O'Hara", "Zed", "Oslo", "Norway", "555"}, oBrowser.ClickLink("2").Rows("DataGrid1")(1).Skip(2))
+
+        OpenTable("Orders")
+        oBrowser.Click("btnSetup")
+        Assert.Equal(Date.Today.ToString("M/d/yyyy"), oBrowser.Click("btnAddNew").Form()("objBox2"))
+        oBrowser.Click("btnCancel2")
+        OpenTable("Products")
+        oBrowser.Click("btnSetup")
+        Assert.Contains("id=""objBox7"" type=""checkbox""", oBrowser.Click("btnAddNew").Html)
     End Sub
 End Class
