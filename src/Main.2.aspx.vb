@@ -410,7 +410,7 @@ Partial Public Class WebForm1
         Dim dtSchema As DataTable
         cn.ConnectionString = Session("ConnectString2")
         cn.Open()
-        dtSchema = cn.GetOleDbSchemaTable(OleDb.OleDbSchemaGuid.Columns, New Object() {Nothing, Nothing, Session("BaseTable"), Nothing})
+        dtSchema = cn.GetOleDbSchemaTable(OleDb.OleDbSchemaGuid.Columns, New Object() {Nothing, Nothing, sT, Nothing})
         For I = 0 To dtSchema.Rows.Count - 1
             If sF = dtSchema.Rows(I).Item("COLUMN_NAME").ToString Then
                 nFt = dtSchema.Rows(I).Item("DATA_TYPE")

@@ -185,10 +185,10 @@ Public Class TableModeTests
         Assert.False(oPage.Has("objLabel0"))
 
         oBrowser.Click("btnAddNew")
-        oPage = oBrowser.Click("btnAddNew", Values("objBox0", "ZOOMS", "objBox1", "Zoom O'Hara", "objBox2", "Zed", "objBox3", "Oslo", "objBox4", "Norway", "objBox5", "555"))
+        oPage = oBrowser.Click("btnAddNew", Values("objBox0", "ZOOMS", "objBox1", "Zoom Hara" & New String("z"c, 35), "objBox2", "Zed O'Neil", "objBox3", "Oslo", "objBox4", "Norway", "objBox5", "555"))
         Assert.Empty(oPage.Alerts())
         Assert.Equal("6 records", oPage.Text("lblNumRecs"))
-        Assert.Equal({"ZOOMS", "Zoom O'Hara", "Zed", "Oslo", "Norway", "555"}, oBrowser.ClickLink("2").Rows("DataGrid1")(1).Skip(2))
+        Assert.Equal({"ZOOMS", "Zoom Hara" & New String("z"c, 31), "Zed O'Neil", "Oslo", "Norway", "555"}, oBrowser.ClickLink("2").Rows("DataGrid1")(1).Skip(2))
 
         OpenTable("Orders")
         oBrowser.Click("btnSetup")
