@@ -540,6 +540,7 @@ Partial Public Class WebForm1
         If colLookup Is Nothing Then
             drpLookupList.Items.Add(txtLookupList.Text)
         End If
+        drpLookupList.ClearSelection()
         drpLookupList.Items.FindByText(txtLookupList.Text).Selected = True
         SaveLookUpFiles()
 
@@ -551,6 +552,7 @@ Partial Public Class WebForm1
         oStreamWriter.WriteLine(sSQL1)
         Session("SQL2") = sSQL1
         oStreamWriter.WriteLine("[" & Session("BaseTable") & "].[" & Session("PrimaryKeyName") & "]")
+        Session("PrimaryKeyName") = "[" & Session("BaseTable") & "].[" & Session("PrimaryKeyName") & "]"
         oStreamWriter.WriteLine(drpSelectedFields2.Items.Count)
 
         For i = 0 To drpSelectedFields2.Items.Count - 1

@@ -489,6 +489,7 @@ Partial Public Class WebForm1
 
     Public Sub DataGrid1_PageIndexChanged(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridPageChangedEventArgs)
 
+        Session("GoLast") = False
         DataGrid1.CurrentPageIndex = e.NewPageIndex
         Select Case Session("Mode")
             Case "TABLE_MODE"

@@ -116,8 +116,6 @@ Partial Public Class WebForm1
                                     objDropDownBox.Items.Add(rsData3(0))
                                 Loop
 
-                                objDropDownBox.Items(0).Value = tblName & "," & lblName
-
                                 PlaceHolder1.Controls.Add(objLabel)
                                 PlaceHolder1.Controls.Add(New LiteralControl(": "))
                                 PlaceHolder1.Controls.Add(objDropDownBox)
@@ -192,6 +190,8 @@ Partial Public Class WebForm1
                                 PlaceHolder1.Controls.Add(New LiteralControl("<br>"))
                             End If
                             DataCounter += 1
+                        Else
+                            GetFieldTypeAndSize(Session("BaseTable"), lblName.Trim("["c, "]"c), FieldType, FieldSize)
                         End If
 
                     Next

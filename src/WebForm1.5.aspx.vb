@@ -127,7 +127,7 @@ Partial Class WebForm1
     Private Sub btnAddField_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAddField.Click
         Dim lstField As ListItem
         If drpSelectedFields2.Items.Count > 0 Then
-            lstField = drpSelectedFields2.Items.FindByText(drpBaseFields.SelectedItem.Text)
+            lstField = drpSelectedFields2.Items.FindByText("[" & drpBaseTables.SelectedValue & "].[" & drpBaseFields.SelectedItem.Text & "]")
         End If
         If lstField Is Nothing Then
             Dim sField As String
