@@ -12,14 +12,6 @@ Public Class LookupModeTests
         oSite = site
     End Sub
 
-    Private Shared Function V(ParamArray kv As String()) As Dictionary(Of String, String)
-        Dim oValues As New Dictionary(Of String, String)
-        For i As Integer = 0 To kv.Length - 1 Step 2
-            oValues(kv(i)) = kv(i + 1)
-        Next
-        Return oValues
-    End Function
-
     ' A trial user connects and presses Look-Up Mode.
     Private Function Enter() As Browser
         Dim oBrowser As Browser = Browser.Trial(oSite)
@@ -31,7 +23,7 @@ Public Class LookupModeTests
     Private Shared Function Add(ByVal b As Browser, ByVal sTable As String, ParamArray sFields As String()) As Page
         b.Change("drpBaseTables", sTable)
         For Each sField As String In sFields
-            b.Click("btnAddField", V("drpBaseFields", sField))
+            b.Click("btnAddField", Values("drpBaseFields", sField))
         Next
         Return b.Last
     End Function
@@ -40,7 +32,7 @@ Public Class LookupModeTests
     Private Shared Sub Link(ByVal b As Browser, ByVal sField As String, ByVal sTable As String, ByVal sKey As String)
         b.Change("drpSelectedFields2", sField)
         b.Change("drpLinkTables", sTable)
-        b.Click("btnLink", V("drpLinkFields", sKey))
+        b.Click("btnLink", Values("drpLinkFields", sKey))
     End Sub
 
     ' Products with their category's name, through Products.CategoryID = Categories.CategoryID.
@@ -48,7 +40,7 @@ Public Class LookupModeTests
         Add(b, "Products", "ProductID", "ProductName", "CategoryID")
         Link(b, "[Products].[CategoryID]", "Categories", "CategoryID")
         Add(b, "Categories", "CategoryName")
-        Return b.Click("btnExecute", V("txtLookupList", "ProdCat", "chkGoToLast", sGoToLast))
+        Return b.Click("btnExecute", Values("txtLookupList", "ProdCat", "chkGoToLast", sGoToLast))
     End Function
 
     ' Orders with their customer's name, through Orders.CustomerID = Customers.CustomerID (a text key).
@@ -57,7 +49,7 @@ Public Class LookupModeTests
         Add(b, "Orders", "OrderID", "OrderDate", "Freight", "CustomerID")
         Link(b, "[Orders].[CustomerID]", "Customers", "CustomerID")
         Add(b, "Customers", "CompanyName")
-        b.Click("btnExecute", V("txtLookupList", "Ord"))
+        b.Click("btnExecute", Values("txtLookupList", "Ord"))
         Return b
     End Function
 
@@ -107,18 +99,18 @@ Public Class LookupModeTests
     <Fact>
     Public Sub L2_FieldListRulesAndTheAlertsBeforeExecute()
         Dim b As Browser = Enter()
-        Assert.Equal({"No field selected!"}, b.Click("btnExecute", V("txtLookupList", "X")).Alerts())
+        Assert.Equal({"No field selected!"}, b.Click("btnExecute", Values("txtLookupList", "X")).Alerts())
         Dim oPage As Page = Add(b, "Customers", "CustomerID", "CustomerID")
         Assert.Equal({"""[Customers].[CustomerID]"" has already been selected!"}, oPage.Alerts())
         Assert.Equal({"[Customers].[CustomerID]"}, oPage.Options("drpSelectedFields2"))
         oPage = b.Click("btnAddAllFields")
         Assert.Equal(6, oPage.Options("drpSelectedFields2").Count)
-        oPage = b.Click("btnRemoveField2", V("drpSelectedFields2", "[Customers].[Phone]"))
+        oPage = b.Click("btnRemoveField2", Values("drpSelectedFields2", "[Customers].[Phone]"))
         Assert.DoesNotContain("[Customers].[Phone]", oPage.Options("drpSelectedFields2"))
         Assert.Equal(5, oPage.Options("drpCriteria").Count)
         Assert.Empty(b.Click("btnRemoveAllFields").Options("drpSelectedFields2"))
         Add(b, "Customers", "CustomerID")
-        Assert.Equal({"Please specfify look-up file name!"}, b.Click("btnExecute", V("txtLookupList", "")).Alerts())
+        Assert.Equal({"Please specfify look-up file name!"}, b.Click("btnExecute", Values("txtLookupList", "")).Alerts())
         Assert.False(File.Exists(Path.Combine(oSite.Web, ".sql")))
     End Sub
 
@@ -126,13 +118,13 @@ Public Class LookupModeTests
     Public Sub L2_CriteriaBuilderAndSortShapeTheRows()
         Dim b As Browser = Enter()
         Add(b, "Customers", "CompanyName", "CustomerID", "City")
-        b.Click("btnCriteria", V("drpCriteria", "[Customers].[City]", "drpOperator2", "=", "txtCriteria2", "Nowhere"))
+        b.Click("btnCriteria", Values("drpCriteria", "[Customers].[City]", "drpOperator2", "=", "txtCriteria2", "Nowhere"))
         Assert.Equal("", b.Click("Button1").Form()("txtCriteriaBox"))
-        b.Click("btnCriteria", V("drpCriteria", "[Customers].[City]", "drpOperator2", "begins with", "txtCriteria2", "M"))
-        Dim oPage As Page = b.Click("btnCriteria", V("drpCriteria", "[Customers].[CompanyName]", "drpOperator2", "contains",
+        b.Click("btnCriteria", Values("drpCriteria", "[Customers].[City]", "drpOperator2", "begins with", "txtCriteria2", "M"))
+        Dim oPage As Page = b.Click("btnCriteria", Values("drpCriteria", "[Customers].[CompanyName]", "drpOperator2", "contains",
                                                      "txtCriteria2", "lfred", "drpANDOD", "OR "))
         Assert.Equal("[Customers].[City] LIKE 'M%' OR [Customers].[CompanyName] LIKE '%lfred%'", oPage.Form()("txtCriteriaBox"))
-        oPage = b.Click("btnExecute", V("txtLookupList", "Cust", "chkCriteria", "on", "chkSortField", "on", "drpSortField2", "[Customers].[City]"))
+        oPage = b.Click("btnExecute", Values("txtLookupList", "Cust", "chkCriteria", "on", "chkSortField", "on", "drpSortField2", "[Customers].[City]"))
         Assert.Equal("3 records", oPage.Text("lblNumRecs"))
         Assert.Equal({"ALFKI", "BLAUS", "ANATR"}, oPage.Rows("DataGrid1").Skip(1).Take(3).Select(Function(r) r(3)))
         Assert.Equal({"Delete", "Edit", "Blauer See Delikatessen", "BLAUS", "Mannheim"}, oPage.Rows("DataGrid1")(2))
@@ -140,14 +132,14 @@ Public Class LookupModeTests
         Assert.Contains("setId(&#39;ALFKI&#39;)", oPage.Html)
         ' Without the Criteria check box the criteria are kept but not applied.
         b.Click("btnSetup")
-        Assert.Equal("5 records", b.Click("btnExecute", V("chkCriteria", Nothing)).Text("lblNumRecs"))
+        Assert.Equal("5 records", b.Click("btnExecute", Values("chkCriteria", Nothing)).Text("lblNumRecs"))
     End Sub
 
     <Fact>
     Public Sub L3_SavedLookUpsReloadPickDeleteAndPage()
         Dim b As Browser = Enter()
         Add(b, "Customers", "CustomerID", "CompanyName")
-        b.Click("btnExecute", V("txtLookupList", "Cust"))
+        b.Click("btnExecute", Values("txtLookupList", "Cust"))
         b.Click("btnSetup")
         b.Click("btnRemoveAllFields")
         ProdCat(b, "on")
@@ -182,17 +174,17 @@ Public Class LookupModeTests
         Dim oForm As Dictionary(Of String, String) = oPage.Form()
         Assert.Equal({"10249", "7/5/1996", "11.61", "Ana Trujillo Emparedados"}, {oForm("objBox0"), oForm("objBox1"), oForm("objBox2"), oForm("objBox4")})
         Assert.Equal(5, oPage.Options("objBox4").Count)
-        Assert.Equal({"(3) ERROR: Invalid ""OrderDate""!"}, b.Click("btnUpdate", V("objBox1", "7/45/1996")).Alerts())
+        Assert.Equal({"(3) ERROR: Invalid ""OrderDate""!"}, b.Click("btnUpdate", Values("objBox1", "7/45/1996")).Alerts())
         ' A changed drop-down writes the linked table's key; its first value too.
-        oPage = b.Click("btnUpdate", V("objBox1", "8/1/1996", "objBox2", "12.5", "objBox4", "Alfreds Futterkiste"))
+        oPage = b.Click("btnUpdate", Values("objBox1", "8/1/1996", "objBox2", "12.5", "objBox4", "Alfreds Futterkiste"))
         Assert.Equal({"10249", "8/1/1996", "$12.50", "Alfreds Futterkiste"}, Row(oPage, "10249").Skip(2))
         b.ClickLink("Edit", 1, "10249")
-        oPage = b.Click("btnUpdate", V("objBox4", "Around the Horn"))
+        oPage = b.Click("btnUpdate", Values("objBox4", "Around the Horn"))
         Assert.Equal("Around the Horn", Row(oPage, "10249")(5))
         Dim nCount As Integer = Count(oPage)
         b.ClickLink("Edit", 1, "10249")
-        Assert.Equal({"(5) ERROR: Invalid ""OrderDate""!"}, b.Click("btnCopy", V("objBox1", "never")).Alerts())
-        oPage = b.Click("btnCopy", V("objBox1", "9/9/1996"))
+        Assert.Equal({"(5) ERROR: Invalid ""OrderDate""!"}, b.Click("btnCopy", Values("objBox1", "never")).Alerts())
+        oPage = b.Click("btnCopy", Values("objBox1", "9/9/1996"))
         Assert.Equal(nCount + 1, Count(oPage))
         Assert.Equal({"9/9/1996", "$12.50", "Around the Horn"}, b.Click("btnLastRec").Rows("DataGrid1").Last(Function(r) r.Count > 2).Skip(3))
         b.ClickLink("Edit", 0, "10248")
@@ -208,8 +200,8 @@ Public Class LookupModeTests
         Assert.Equal({"", Date.Today.ToString("M/d/yyyy"), ""}, {oPage.Form()("objBox0"), oPage.Form()("objBox1"), oPage.Form()("objBox2")})
         Assert.Equal(nCount, Count(b.Click("btnCancel")))
         b.Click("btnAddNew")
-        Assert.Equal({"(5) ERROR: Invalid ""OrderDate""!"}, b.Click("btnAddNew", V("objBox1", "someday")).Alerts())
-        oPage = b.Click("btnAddNew", V("objBox1", "12/24/1996", "objBox2", "7", "objBox4", "Blauer See Delikatessen"))
+        Assert.Equal({"(5) ERROR: Invalid ""OrderDate""!"}, b.Click("btnAddNew", Values("objBox1", "someday")).Alerts())
+        oPage = b.Click("btnAddNew", Values("objBox1", "12/24/1996", "objBox2", "7", "objBox4", "Blauer See Delikatessen"))
         Assert.Equal(nCount + 1, Count(oPage))
         Assert.Equal({"12/24/1996", "$7.00", "Blauer See Delikatessen"}, b.Click("btnLastRec").Rows("DataGrid1").Last(Function(r) r.Count > 2).Skip(3))
     End Sub

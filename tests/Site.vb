@@ -242,3 +242,14 @@ Public Class Page
         Return If(oMatch.Success, WebUtility.HtmlDecode(oMatch.Groups(1).Value), Nothing)
     End Function
 End Class
+
+Public Module FormValues
+    ' Form values as name, value pairs; a Nothing value leaves the field out of the post.
+    Public Function Values(ByVal ParamArray sPairs As String()) As Dictionary(Of String, String)
+        Dim oValues As New Dictionary(Of String, String)
+        For i As Integer = 0 To sPairs.Length - 1 Step 2
+            oValues(sPairs(i)) = sPairs(i + 1)
+        Next
+        Return oValues
+    End Function
+End Module

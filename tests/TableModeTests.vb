@@ -13,14 +13,6 @@ Public Class TableModeTests
         oBrowser = New Browser(site)
     End Sub
 
-    Private Shared Function Values(ByVal ParamArray sPairs As String()) As Dictionary(Of String, String)
-        Dim oValues As New Dictionary(Of String, String)
-        For i As Integer = 0 To sPairs.Length - 1 Step 2
-            oValues(sPairs(i)) = sPairs(i + 1)
-        Next
-        Return oValues
-    End Function
-
     ' Connects, then opens the setup panel and picks a table there.
     Private Function OpenTable(ByVal sTable As String) As Page
         oSite.Connect(oBrowser)
