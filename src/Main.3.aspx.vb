@@ -551,8 +551,8 @@ Partial Public Class WebForm1
         oStreamWriter.WriteLine(lblSQL.Text)
         oStreamWriter.WriteLine(sSQL1)
         Session("SQL2") = sSQL1
-        oStreamWriter.WriteLine("[" & Session("BaseTable") & "].[" & Session("PrimaryKeyName") & "]")
         Session("PrimaryKeyName") = "[" & Session("BaseTable") & "].[" & Session("PrimaryKeyName") & "]"
+        oStreamWriter.WriteLine(Session("PrimaryKeyName"))
         oStreamWriter.WriteLine(drpSelectedFields2.Items.Count)
 
         For i = 0 To drpSelectedFields2.Items.Count - 1
