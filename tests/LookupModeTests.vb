@@ -172,7 +172,8 @@ Public Class LookupModeTests
         Dim b As Browser = Orders()
         Dim oPage As Page = b.ClickLink("Edit", 1, "10249")
         Dim oForm As Dictionary(Of String, String) = oPage.Form()
-        Assert.Equal({"10249", "7/5/1996", "11.61", "Ana Trujillo Emparedados"}, {oForm("objBox0"), oForm("objBox1"), oForm("objBox2"), oForm("objBox4")})
+        Assert.Contains("<input type=""text"" value=""10249"" name=""objBox0"" disabled=""disabled""", oPage.Html)
+        Assert.Equal({"7/5/1996", "11.61", "Ana Trujillo Emparedados"}, {oForm("objBox1"), oForm("objBox2"), oForm("objBox4")})
         Assert.Equal(5, oPage.Options("objBox4").Count)
         Assert.Equal({"(3) ERROR: Invalid ""OrderDate""!"}, b.Click("btnUpdate", Values("objBox1", "7/45/1996")).Alerts())
         ' A changed drop-down writes the linked table's key; its first value too.

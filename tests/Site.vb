@@ -218,7 +218,7 @@ Public Class Page
         For Each oInput As Match In Regex.Matches(Html, "<input([^>]*)>")
             Dim sAttrs As String = oInput.Groups(1).Value
             Dim sName As String = Attr(sAttrs, "name"), sType As String = If(Attr(sAttrs, "type"), "text")
-            If sName Is Nothing OrElse sType = "submit" Then Continue For
+            If sName Is Nothing OrElse sType = "submit" OrElse sAttrs.Contains("disabled=") Then Continue For
             If sType = "checkbox" Then
                 If sAttrs.Contains("checked") Then oForm(sName) = "on"
             Else
