@@ -70,8 +70,7 @@ Public Class Site
     Public Function Connect(ByVal oBrowser As Browser) As Page
         ClearSettings()
         oBrowser.Open()
-        Return oBrowser.Click("btnChangeDB", New Dictionary(Of String, String) From {
-            {"txtServerName", "127.0.0.1," & SqlPort}, {"txtDatabase", "Northwind"}, {"txtUserName", "sa"}, {"txtPassword", ""}})
+        Return oBrowser.Click("btnChangeDB", Values("txtServerName", "127.0.0.1," & SqlPort, "txtDatabase", "Northwind", "txtUserName", "sa", "txtPassword", ""))
     End Function
 
     Private Function Start(ByVal sFile As String, ByVal sArgs As String) As Process
@@ -164,13 +163,13 @@ Public Class Browser
 
     ' Picks a value in an auto-postback list or check box, as a user's change does.
     Public Function Change(ByVal sName As String, ByVal sValue As String) As Page
-        Return Click(sName, New Dictionary(Of String, String) From {{sName, sValue}}, bEvent:=True)
+        Return Click(sName, Values(sName, sValue), bEvent:=True)
     End Function
 
     ' Clicks the n-th link (0-based) with this text, e.g. a grid row's Edit or a pager number, with txtId set as the row's onclick sets it.
     Public Function ClickLink(ByVal sText As String, Optional ByVal nIndex As Integer = 0, Optional ByVal sId As String = Nothing) As Page
         Dim oMatch As Match = Regex.Matches(WebUtility.HtmlDecode(Last.Html), "__doPostBack\('([^']*)','([^']*)'\)""[^>]*>" & Regex.Escape(sText) & "</a>")(nIndex)
-        Return Click(oMatch.Groups(1).Value, New Dictionary(Of String, String) From {{"txtId", sId}}, oMatch.Groups(2).Value, True)
+        Return Click(oMatch.Groups(1).Value, Values("txtId", sId), oMatch.Groups(2).Value, True)
     End Function
 End Class
 
