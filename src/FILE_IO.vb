@@ -72,7 +72,7 @@ Public Class FILE_IO
                 Dim sException As InvalidCastException = CType(ex, InvalidCastException)
                 Throw New System.Data.StrongTypingException(sException.ToString, sException)
             Finally
-                objStreamReader.Close()
+                If Not objStreamReader Is Nothing Then objStreamReader.Close()
             End Try
 
             sLoad_File = sLineString

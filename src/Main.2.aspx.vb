@@ -370,6 +370,7 @@ Partial Public Class WebForm1
 
         If Request.Form.Get("txtId") = "" Or Request.Form.Get("txtId") = Nothing Then
             Response.Write("<script>alert('No Record Selected!')</script>")
+            Exit Sub
         Else
             sID = Request.Form.Get("txtId")
 

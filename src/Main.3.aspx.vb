@@ -131,7 +131,9 @@ Partial Public Class WebForm1
                                             If sFieldValue.Length >= nFieldSize Then
                                                 sFieldValue = sFieldValue.Substring(0, nFieldSize)
                                             End If
-                                            sFieldValues = sFieldValues + "'" + sFieldValue.Replace("'", "''") + "',"
+                                            Dim sParamName As String = "@p" & oCommand.Parameters.Count.ToString
+                                            oCommand.Parameters.Add(New SqlParameter(sParamName, sFieldValue))
+                                            sFieldValues = sFieldValues + sParamName + ","
                                         Case Else
                                             Dim sParamName As String = "@p" & oCommand.Parameters.Count.ToString
                                             oCommand.Parameters.Add(New SqlParameter(sParamName, oTextBox.Text))
@@ -223,7 +225,7 @@ Partial Public Class WebForm1
 
                             cn.ConnectionString = CType(Session("ConnectString2"), String)
                             cn.Open()
-                            dtSchema = cn.GetOleDbSchemaTable(OleDb.OleDbSchemaGuid.Primary_Keys, New Object() {sDatabase, "dbo", sLookupTable})
+                            dtSchema = cn.GetOleDbSchemaTable(OleDb.OleDbSchemaGuid.Primary_Keys, New Object() {sDatabase, "dbo", sLookupTable.Trim("["c, "]"c)})
                             '---------------GRAB THE PRIMARY KEY
                             If dtSchema.Rows.Count > 0 Then
                                 '--------GET PRIMARY KEY OF RELATED FIELD NAME ON OTHER TABLE
@@ -286,7 +288,9 @@ Partial Public Class WebForm1
                                                         sFieldValue = sFieldValue.Substring(0, nFieldSize)
                                                     End If
 
-                                                    sFieldValues = sFieldValues + "'" + sFieldValue.Replace("'", "''") + "',"
+                                                    Dim sParamName As String = "@p" & oInsertCommand.Parameters.Count.ToString
+                                                    oInsertCommand.Parameters.Add(New SqlParameter(sParamName, sFieldValue))
+                                                    sFieldValues = sFieldValues + sParamName + ","
 
                                                     '--DATE CHECKING
                                                     If hshFieldType(oLabel.Text) = 135 Then

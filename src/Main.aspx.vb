@@ -50,6 +50,7 @@ Partial Public Class WebForm1
             Dim int32FieldVal As Int32
             Dim int64FieldVal As Int64
             Dim singleFieldVal As Single
+            Dim doubleFieldVal As Double
             Dim decimalFieldVal As Decimal
             Dim boolFieldVal As Boolean
             Dim byteFieldVal As Byte
@@ -110,8 +111,8 @@ Partial Public Class WebForm1
                                 Case OleDbType.Double
 
                                     If e.Item.Cells(j).Text <> "&nbsp;" Then
-                                        singleFieldVal = Convert.ToDouble(e.Item.Cells(j).Text)
-                                        e.Item.Cells(j).Text = singleFieldVal.ToString
+                                        doubleFieldVal = Convert.ToDouble(e.Item.Cells(j).Text)
+                                        e.Item.Cells(j).Text = doubleFieldVal.ToString
                                     End If
 
                                 Case OleDbType.Currency
@@ -252,8 +253,8 @@ Partial Public Class WebForm1
                                 Case "Double"
 
                                     If e.Item.Cells(j).Text <> "&nbsp;" Then
-                                        singleFieldVal = Convert.ToDouble(e.Item.Cells(j).Text)
-                                        e.Item.Cells(j).Text = singleFieldVal.ToString
+                                        doubleFieldVal = Convert.ToDouble(e.Item.Cells(j).Text)
+                                        e.Item.Cells(j).Text = doubleFieldVal.ToString
                                     End If
 
                                 Case "Decimal"
@@ -309,7 +310,7 @@ Partial Public Class WebForm1
             End If
 
         Catch ex As Exception
-
+            Response.Write("<script>alert('ERROR! " & JsStringEncode(ex.Message) & "')</script>")
         Finally
 
         End Try
@@ -442,7 +443,7 @@ Partial Public Class WebForm1
             'Name of field you're going to update
             Session("UpdatedField") = dr.GetName(0)
 
-            bIsDbNull = dr.IsDBNull(0)
+            bIsDbNull = Not dr.HasRows OrElse dr.IsDBNull(0)
 
             If bIsDbNull.ToString Then
 
@@ -524,6 +525,8 @@ Partial Public Class WebForm1
                 txtFieldValue.Visible = True
 
             End If
+
+            oCon.Close()
 
             ' The grid is hidden while editing, and only Update and Cancel remain.
             Datagrid2.Visible = False

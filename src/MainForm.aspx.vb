@@ -57,60 +57,66 @@ Partial Public Class WebForm1
                         '------------------------------------ STRING, DATETIME, SMALLDATETIME -----------------------------------------------------------
 
                         Case 129, 130, 135
-                            sSQL = "Update [" + sTableName + "] SET [" + sFieldName + "] = @FieldValue WHERE " + sKeyName + "='" + sKeyValue + "'"
+                            sSQL = "Update [" + sTableName + "] SET [" + sFieldName + "] = @FieldValue WHERE " + sKeyName + "=@KeyValue"
 
                             '------------------------------------ NUMBERS ----------------------------------------------------------------------------
 
                         Case Else
-                            sSQL = "Update [" + sTableName + "] SET [" + sFieldName + "] = @FieldValue WHERE " + sKeyName + "=" + sKeyValue
+                            sSQL = "Update [" + sTableName + "] SET [" + sFieldName + "] = @FieldValue WHERE " + sKeyName + "=@KeyValue"
 
                     End Select
 
                     '------------------------------------------------- Create a Parameterized SQL Command -------------------------------------------------
 
                     cmdUpdate = New SqlClient.SqlCommand(sSQL, DbCn)
+                    cmdUpdate.Parameters.Add("@KeyValue", sKeyValue)
 
                     '------------------------------------- Load the Command with values based on data type ------------------------------------------------
 
-                    Select Case hshFieldType(sFieldName)
+                    Try
+                        Select Case hshFieldType(sFieldName)
 
-                        '-------------------------------- INT2 -------------------------------
-                        Case 2 ' DbType.int16
-                            cmdUpdate.Parameters.Add("@FieldValue", Convert.ToInt16(Me.txtFieldValue.Text))
+                            '-------------------------------- INT2 -------------------------------
+                            Case 2 ' DbType.int16
+                                cmdUpdate.Parameters.Add("@FieldValue", Convert.ToInt16(Me.txtFieldValue.Text))
 
-                            '-------------------------------- INT4 -------------------------------
-                        Case 3 'DbType.Int32
-                            cmdUpdate.Parameters.Add("@FieldValue", Convert.ToInt32(Me.txtFieldValue.Text))
+                                '-------------------------------- INT4 -------------------------------
+                            Case 3 'DbType.Int32
+                                cmdUpdate.Parameters.Add("@FieldValue", Convert.ToInt32(Me.txtFieldValue.Text))
 
-                            '-------------------------------- FLOAT4 -----------------------------
-                        Case 5 'DbType.Double
-                            cmdUpdate.Parameters.Add("@FieldValue", Convert.ToDouble(Me.txtFieldValue.Text))
+                                '-------------------------------- FLOAT4 -----------------------------
+                            Case 5 'DbType.Double
+                                cmdUpdate.Parameters.Add("@FieldValue", Convert.ToDouble(Me.txtFieldValue.Text))
 
-                            '-------------------------------- CURRENCY ---------------------------
-                        Case 6 'DbType.Decimal
-                            cmdUpdate.Parameters.Add("@FieldValue", Convert.ToDecimal(Me.txtFieldValue.Text))
+                                '-------------------------------- CURRENCY ---------------------------
+                            Case 6 'DbType.Decimal
+                                cmdUpdate.Parameters.Add("@FieldValue", Convert.ToDecimal(Me.txtFieldValue.Text))
 
-                            '-------------------------------- BIT --------------------------------
-                        Case 11 'DbType.Boolean
-                            cmdUpdate.Parameters.Add("@FieldValue", Me.chkValue.Checked)
+                                '-------------------------------- BIT --------------------------------
+                            Case 11 'DbType.Boolean
+                                cmdUpdate.Parameters.Add("@FieldValue", Me.chkValue.Checked)
 
-                            '-------------------------------- TINYINT ----------------------------
-                        Case 17 'DbType.Int16
-                            cmdUpdate.Parameters.Add("@FieldValue", Convert.ToInt16(Me.txtFieldValue.Text))
+                                '-------------------------------- TINYINT ----------------------------
+                            Case 17 'DbType.Int16
+                                cmdUpdate.Parameters.Add("@FieldValue", Convert.ToInt16(Me.txtFieldValue.Text))
 
-                            '-------------------------------- INT8 -------------------------------
-                        Case 20 'DbType.Int64
-                            cmdUpdate.Parameters.Add("@FieldValue", Convert.ToInt64(Me.txtFieldValue.Text))
+                                '-------------------------------- INT8 -------------------------------
+                            Case 20 'DbType.Int64
+                                cmdUpdate.Parameters.Add("@FieldValue", Convert.ToInt64(Me.txtFieldValue.Text))
 
-                            '-------------------------------- DATETIME ------------
-                        Case 135
-                            cmdUpdate.Parameters.Add("@FieldValue", Convert.ToDateTime(Me.txtFieldValue.Text))
+                                '-------------------------------- DATETIME ------------
+                            Case 135
+                                cmdUpdate.Parameters.Add("@FieldValue", Convert.ToDateTime(Me.txtFieldValue.Text))
 
-                            '-------------------------------- DEFAULT (Leave as string - if your DB can convert) --------------------------------------------
-                        Case Else
-                            cmdUpdate.Parameters.Add("@FieldValue", Me.txtFieldValue.Text)
+                                '-------------------------------- DEFAULT (Leave as string - if your DB can convert) --------------------------------------------
+                            Case Else
+                                cmdUpdate.Parameters.Add("@FieldValue", Me.txtFieldValue.Text)
 
-                    End Select
+                        End Select
+                    Catch ex As Exception
+                        Response.Write("<script>alert('(3) ERROR: Invalid " + Chr(34) + sFieldName + Chr(34) + "!')</script>")
+                        Exit Sub
+                    End Try
 
                     '-------------------------------------------------- Open the connection ------------------------------------------------------
 
@@ -183,7 +189,7 @@ Partial Public Class WebForm1
                         '-------------------------------------------------- Open the connection and get table name ---------------------------------------
                         cn.ConnectionString = Session("ConnectString2")
                         cn.Open()
-                        dt = cn.GetOleDbSchemaTable(System.Data.OleDb.OleDbSchemaGuid.Primary_Keys, New Object() {sDatabase, "dbo", sTemp3})
+                        dt = cn.GetOleDbSchemaTable(System.Data.OleDb.OleDbSchemaGuid.Primary_Keys, New Object() {sDatabase, "dbo", sTemp3.Trim("["c, "]"c)})
 
                         '------------------------------------------------- Extract data ------------------------------------------------------
 
@@ -301,13 +307,9 @@ Partial Public Class WebForm1
                                 newText = LookupHash.Item(sKey)
 
 
-                                '----------------------------------- Handle nvarchar fields ------------------------------------------------------------------------------------------------
-                                If hshFieldType(sTemp) = 130 Then
-                                    newText = newText.Replace("'", "''")
-                                    sSQL = sSQL + "'" + newText + "',"
-                                Else
-                                    sSQL = sSQL + newText + ","
-                                End If
+                                '----------------------------------- The value is passed to the command as a parameter ------------------------------------------------------------------
+                                sSQL = sSQL + "@p" + i.ToString + ","
+                                sqlParams("@p" + i.ToString) = newText
 
                             End If
                         Next
@@ -329,18 +331,19 @@ Partial Public Class WebForm1
                     '------------------------------------ STRING, DATETIME, SMALLDATETIME -----------------------------------------------------------
 
                     Case 129, 130, 135
-                        sSQL = sSQL + " WHERE " + lookupKey + "='" + sKeyValue + "'"
+                        sSQL = sSQL + " WHERE " + lookupKey + "=@KeyValue"
 
                         '------------------------------------ NUMBERS ----------------------------------------------------------------------------
 
                     Case Else
-                        sSQL = sSQL + " WHERE " + lookupKey + "=" + sKeyValue
+                        sSQL = sSQL + " WHERE " + lookupKey + "=@KeyValue"
 
                 End Select
 
                 '------------------------------------------------- Save to table -----------------------------------------------------------------
                 Dim cmdUpdate As SqlClient.SqlCommand
                 cmdUpdate = New SqlClient.SqlCommand(sSQL, cn2)
+                cmdUpdate.Parameters.Add("@KeyValue", sKeyValue)
                 Dim sqlParam As DictionaryEntry
                 For Each sqlParam In sqlParams
                     cmdUpdate.Parameters.Add(CStr(sqlParam.Key), sqlParam.Value)
@@ -349,6 +352,7 @@ Partial Public Class WebForm1
                 cn2.Open()
 
                 i = cmdUpdate.ExecuteNonQuery
+                cn2.Close()
 
                 Session("Operation") = Nothing
 
@@ -357,8 +361,6 @@ Partial Public Class WebForm1
                 Else
                     Response.Write("<script>alert('(4) ERROR: Updating Record!')</script>")
                 End If
-
-                cn2.Close()
 
                 Session("Operation") = Nothing
 
@@ -404,7 +406,7 @@ Partial Public Class WebForm1
                 '-------------------------------------------------- Open the connection and get table name ---------------------------------------
                 cn.ConnectionString = Session("ConnectString2")
                 cn.Open()
-                dt = cn.GetOleDbSchemaTable(System.Data.OleDb.OleDbSchemaGuid.Primary_Keys, New Object() {sDatabase, "dbo", sTemp3})
+                dt = cn.GetOleDbSchemaTable(System.Data.OleDb.OleDbSchemaGuid.Primary_Keys, New Object() {sDatabase, "dbo", sTemp3.Trim("["c, "]"c)})
 
 
                 '------------------------------------------------- Extract data ------------------------------------------------------
@@ -548,13 +550,9 @@ Partial Public Class WebForm1
                         FieldNames = FieldNames + sTemp3 + ","
                         newText = LookupHash.Item(key)
 
-                        '----------------------------------- Handle nvarchar fields ------------------------------------------------------------------------------------------------
-                        If hshFieldType(ConName) = 130 Then
-                            newText = newText.Replace("'", "''")
-                            FieldValues = FieldValues + "'" + newText + "',"
-                        Else
-                            FieldValues = FieldValues + newText + ","
-                        End If
+                        '----------------------------------- The value is passed to the command as a parameter ------------------------------------------------------------------
+                        FieldValues = FieldValues + "@p" + i.ToString + ","
+                        sqlParams("@p" + i.ToString) = newText
 
                     End If
                 Next

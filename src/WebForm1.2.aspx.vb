@@ -236,7 +236,7 @@ Partial Public Class WebForm1
                 Dim cmdMain As New SqlClient.SqlCommand("SELECT TOP 1 * FROM [" + Replace(sTableName, "]", "]]") + "]", cnMain)
                 cmdMain.CommandType = CommandType.Text
                 Dim drdrMain As SqlClient.SqlDataReader = cmdMain.ExecuteReader
-                drdrMain.Read()
+                Dim bHasRow As Boolean = drdrMain.Read()
                 Dim i, iLen As Integer
                 Dim hash As New Hashtable
                 hshFieldSize = CType(Session.Item("hshFieldSize"), Hashtable)
@@ -262,9 +262,9 @@ Partial Public Class WebForm1
                         lblField.Font.Italic = True
                         lblField.Font.Bold = True
                         lblField.Text = drdrMain.GetName(i)
-                        Dim bIsDBNull As Boolean = drdrMain.IsDBNull(i)
+                        Dim bIsDBNull As Boolean = bHasRow AndAlso drdrMain.IsDBNull(i)
                         If CBool(bIsDBNull.ToString) Then
-                            txtBox.Text = ""
+                            If hshFieldType.Item(drdrMain.GetName(i)) <> OleDb.OleDbType.Boolean Then txtBox.Text = ""
                         Else
                             Select Case hshFieldType.Item(drdrMain.GetName(i))
                                 Case OleDb.OleDbType.Boolean
@@ -273,7 +273,9 @@ Partial Public Class WebForm1
                                     txtBox.Text = Today
                             End Select
                         End If
-                        If iLen > 255 Then
+                        If hshFieldType.Item(drdrMain.GetName(i)) = OleDb.OleDbType.Boolean Then
+                            ' a check box keeps its own size
+                        ElseIf iLen > 255 Then
                             txtBox.Height = New Unit(128)
                             txtBox.Width = New Unit(512)
                             txtBox.TextMode = TextBoxMode.MultiLine
@@ -298,6 +300,7 @@ Partial Public Class WebForm1
                         PlaceHolder1.Controls.Add(New LiteralControl("<br>"))
                     End If
                 Next i
+                cnMain.Close()
             Case "EditLookupRecord"
                 lblNumRecs.Visible = False
                 lblMode.Visible = False

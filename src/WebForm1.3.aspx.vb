@@ -183,6 +183,7 @@ Partial Public Class WebForm1
             Session("PrimaryKeyName") = lblPrimaryKey.Text
         Else
             lblPrimaryKey.Text = "None"
+            Session("PrimaryKeyName") = Nothing
         End If
 
         dt = cn.GetOleDbSchemaTable(OleDbSchemaGuid.Columns, New Object() {Nothing, Nothing, sTable, Nothing})
@@ -238,7 +239,7 @@ Partial Public Class WebForm1
             Catch ex As System.InvalidCastException
                 Throw New System.Data.StrongTypingException(ex.ToString, ex)
             Finally
-                file_reader.Close()
+                If Not file_reader Is Nothing Then file_reader.Close()
             End Try
         Else
             Return False
@@ -386,7 +387,7 @@ Partial Public Class WebForm1
         Session("lRecCount") = lRecCount
         cn.Close()
 
-        lblNumRecs.Text = Format(lRecCount, "#,####") & " records"
+        lblNumRecs.Text = Format(lRecCount, "#,##0") & " records"
 
         'Determine whether table primary key is being displayed
         If bTableSwitch Then

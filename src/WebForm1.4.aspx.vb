@@ -122,8 +122,10 @@ Partial Public Class WebForm1
                                 PlaceHolder1.Controls.Add(New LiteralControl("<br>"))
 
                                 rsData3.Close()
+                                myConnection2.Close()
 
-                                objDropDownBox.Items.FindByText(CType(rsData.Item(DataCounter), String)).Selected = True
+                                Dim oSelected As ListItem = objDropDownBox.Items.FindByText(rsData.Item(DataCounter).ToString)
+                                If Not oSelected Is Nothing Then oSelected.Selected = True
                             Else
                                 If FieldType = 11 Then
                                     newCheckBox = New CheckBox
@@ -164,7 +166,9 @@ Partial Public Class WebForm1
                                 End If
 
 
-                                If objLabel.Text = sPrimaryKey2 Or FieldType = 12 Or FieldType = 72 Or FieldType = 128 Then
+                                If FieldType = 11 Then
+                                    ' a check box keeps its own size
+                                ElseIf objLabel.Text = sPrimaryKey2 Or FieldType = 12 Or FieldType = 72 Or FieldType = 128 Then
                                     objBox.Width = New Unit(50)
                                     objBox.Enabled = False
                                 ElseIf FieldSize >= 255 Then
@@ -262,6 +266,7 @@ Partial Public Class WebForm1
                                 PlaceHolder1.Controls.Add(New LiteralControl("<br>"))
 
                                 rsData3.Close()
+                                myConnection2.Close()
                             Else
                                 objLabel.ID = "objLabel" & iCount.ToString
 
@@ -274,6 +279,7 @@ Partial Public Class WebForm1
                                 End If
 
                                 Select Case FieldType
+                                    Case 11 ' a check box keeps its own size
                                     Case 12, 72, 128
                                         objBox.Width = New Unit(50)
                                         objBox.Enabled = False
@@ -319,7 +325,7 @@ Partial Public Class WebForm1
                 End Try
 
         End Select
-        rsData.Close()
+        If Not rsData Is Nothing Then rsData.Close()
         cn.Close()
         myConnection.Close()
 

@@ -51,6 +51,7 @@ Partial Class WebForm1
             objErrLog.Close()
             sErrorFile = sErrorFile.Replace("\", "\\")
             Response.Write("<script>alert('(10) ERROR: Problem with SQL execution. Please rebuild the current look-up list and send the file " & """" & sErrorFile & """" & " for analysis!')</script>")
+            objConnection.Close()
             Exit Function
         End Try
         Dim sPrimKeyNameNoTable As String
@@ -87,6 +88,7 @@ Partial Class WebForm1
                 nResetFirstPage = 1
             Else
                 Response.Write("<script>alert('(11) ERROR: Problem binding data source to datagrid! See " & """" & sErrorFile & """" & " for more information')</script>")
+                objConnection.Close()
                 Exit Function
             End If
         End Try
@@ -102,6 +104,7 @@ Partial Class WebForm1
                 objErrLog.Close()
                 sErrorFile = sErrorFile.Replace("\", "\\")
                 Response.Write("<script>alert('(14) ERROR: Problem resetting page index! See " & """" & sErrorFile & """" & " for more information')</script>")
+                objConnection.Close()
                 Exit Function
             End Try
         End If
@@ -114,7 +117,7 @@ Partial Class WebForm1
             DataGrid1.DataBind()
         End If
 
-        lblNumRecs.Text = Format(objDS.Tables(0).Rows.Count, "#,####") & " records"
+        lblNumRecs.Text = Format(objDS.Tables(0).Rows.Count, "#,##0") & " records"
         objConnection.Close()
         Session("SQL") = lblSQL.Text
         lblMode.Text = "Look-Up Mode (" & txtLookupList.Text & ")"
@@ -252,7 +255,7 @@ Partial Class WebForm1
     Public Sub btnDelete_onclick(ByVal sender As Object, ByVal e As EventArgs) Handles btnDelete.Click
 
 
-        Dim sLookupFile As String = Server.MapPath(txtLookupList.Text & ".sql")
+        Dim sLookupFile As String = Server.MapPath(Path.GetFileName(txtLookupList.Text & ".sql"))
         If File.Exists(sLookupFile) Then
             Try
                 File.Delete(sLookupFile)

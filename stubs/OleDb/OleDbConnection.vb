@@ -61,12 +61,8 @@ Namespace Global.System.Data.OleDb
             Dim oCmd As New SqlCommand(sSQL, oSql)
             For i As Integer = 0 To 3
                 Dim oValue As Object = DBNull.Value
-                If restrictions IsNot Nothing AndAlso i < restrictions.Length AndAlso restrictions(i) IsNot Nothing Then
-                    ' A bracketed name ([Customers]) names the same table as the bare one, as the server resolves it.
-                    Dim sValue As String = restrictions(i).ToString()
-                    If sValue.StartsWith("[") AndAlso sValue.EndsWith("]") Then sValue = sValue.Substring(1, sValue.Length - 2).Replace("]]", "]")
-                    oValue = sValue
-                End If
+                ' A restriction is matched as it is given: a bracketed name ([Customers]) matches no table, as with the provider.
+                If restrictions IsNot Nothing AndAlso i < restrictions.Length AndAlso restrictions(i) IsNot Nothing Then oValue = restrictions(i).ToString()
                 oCmd.Parameters.Add("@p" & i, SqlDbType.NVarChar, 128).Value = oValue
             Next
 
