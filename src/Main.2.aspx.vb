@@ -177,8 +177,8 @@ Partial Public Class WebForm1
         Dim ITEMS, sTxt, sSortField, sSortField2 As String
         Dim lstItem As System.Web.UI.WebControls.ListItem
         Dim reader As StreamReader
-        Dim fileName As String = Server.MapPath(drpLookupList.SelectedValue & ".sql")
-        Dim fileName2 As String = Server.MapPath(drpLookupList.SelectedValue & ".txt")
+        Dim fileName As String = MapLookupFile(drpLookupList.SelectedValue & ".sql")
+        Dim fileName2 As String = MapLookupFile(drpLookupList.SelectedValue & ".txt")
         Dim iCount, iIndex As Integer
 
         txtLookupList.Text = drpLookupList.SelectedValue

@@ -550,7 +550,7 @@ Partial Public Class WebForm1
 
         Dim oStreamWriter As StreamWriter
         Dim sFile As String
-        sFile = Server.MapPath(txtLookupList.Text + ".sql")
+        sFile = MapLookupFile(txtLookupList.Text + ".sql")
         oStreamWriter = File.CreateText(sFile)
         oStreamWriter.WriteLine(lblSQL.Text)
         oStreamWriter.WriteLine(sSQL1)
@@ -564,7 +564,7 @@ Partial Public Class WebForm1
         Next i
         oStreamWriter.Close()
 
-        oStreamWriter = File.CreateText(Server.MapPath(txtLookupList.Text + ".txt"))
+        oStreamWriter = File.CreateText(MapLookupFile(txtLookupList.Text + ".txt"))
         oStreamWriter.WriteLine(drpSelectedFields2.Items.Count)
 
         For i = 0 To drpSelectedFields2.Items.Count - 1

@@ -258,6 +258,11 @@ Partial Public Class WebForm1
         Return sPath
     End Function
 
+    ' A look-up's files stay in the page's folder, whatever folders its name names.
+    Private Function MapLookupFile(ByVal sFile As String) As String
+        Return Server.MapPath(IO.Path.GetFileName(Server.MapPath(sFile)))
+    End Function
+
     Private Sub Save_Settings()
 
         sServerName = Session("ServerName")

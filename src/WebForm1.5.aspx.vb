@@ -255,7 +255,7 @@ Partial Class WebForm1
     Public Sub btnDelete_onclick(ByVal sender As Object, ByVal e As EventArgs) Handles btnDelete.Click
 
 
-        Dim sLookupFile As String = Server.MapPath(Path.GetFileName(txtLookupList.Text & ".sql"))
+        Dim sLookupFile As String = MapLookupFile(txtLookupList.Text & ".sql")
         If File.Exists(sLookupFile) Then
             Try
                 File.Delete(sLookupFile)

@@ -94,6 +94,9 @@ Public Class LookupModeTests
         Assert.Equal({"0", "ProdCat"}, File.ReadAllLines(Path.Combine(oSite.Web, "Northwind-LookupList.lst")))
         ' The setup panel shows the SQL built.
         Assert.Equal(sSQL, b.Click("btnSetup").Text("lblSQL"))
+        b.Click("btnRemoveAllFields")
+        Add(b, "Orders", "OrderID", "Weight")
+        Assert.Equal({"10248", "12.3456789"}, Row(b.Click("btnExecute", Values("txtLookupList", "Weight")), "10248").Skip(2))
     End Sub
 
     <Fact>
@@ -190,6 +193,15 @@ Public Class LookupModeTests
         Assert.Equal({"9/9/1996", "$12.50", "Around the Horn"}, b.Click("btnLastRec").Rows("DataGrid1").Last(Function(r) r.Count > 2).Skip(3))
         b.ClickLink("Edit", 0, "10248")
         Assert.Equal(nCount + 1, Count(b.Click("btnCancel")))
+
+        ' A bit field first in the look-up gets its check box in the edit and the new-record forms.
+        b.Click("btnSetup")
+        b.Click("btnRemoveAllFields")
+        Add(b, "Products", "Discontinued", "ProductID", "ProductName")
+        b.Click("btnExecute", Values("txtLookupList", "Disc"))
+        Assert.Contains("id=""objBox0"" type=""checkbox"" name=""objBox0"" checked=""checked""", b.ClickLink("Edit", 0, "4").Html)
+        b.Click("btnCancel")
+        Assert.Contains("id=""objBox0"" type=""checkbox""", b.Click("btnAddNew").Html)
     End Sub
 
     <Fact>

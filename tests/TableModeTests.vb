@@ -35,6 +35,10 @@ Public Class TableModeTests
         Dim sConfig As String() = File.ReadAllLines(Path.Combine(oSite.Web, "MobileWebDB_SQLServer.cfg"))
         Assert.Equal({"TABLE_MODE", "127.0.0.1," & oSite.SqlPort, "Northwind", "sa", ""}, sConfig.Take(5))
         Assert.Equal({"CategoryID", "CategoryName", "Description"}, File.ReadAllLines(Path.Combine(oSite.Web, "Categories.dat")))
+        ' The settings file, password and all, is not served.
+        Using oClient As New Net.Http.HttpClient
+            Assert.Equal(Net.HttpStatusCode.Forbidden, oClient.GetAsync(oSite.Url.Replace("Main.aspx", "MobileWebDB_SQLServer.cfg")).Result.StatusCode)
+        End Using
     End Sub
 
     <Fact>
@@ -66,7 +70,7 @@ Public Class TableModeTests
         OpenTable("Orders")
         oBrowser.Click("btnSelectAll")
         oPage = oBrowser.Click("btnQuery")
-        Assert.Equal({"Delete", "Edit", "10248", "ALFKI", "7/4/1996", "Berlin", "$32.38", "0.00", "12.5", "4000000000001"},
+        Assert.Equal({"Delete", "Edit", "10248", "ALFKI", "7/4/1996", "Berlin", "$32.38", "0.00", "12.3456789", "4000000000001"},
                      oPage.Rows("DataGrid1")(1).Take(10))
     End Sub
 
@@ -137,6 +141,9 @@ Public Class TableModeTests
         oPage = oBrowser.Click("btnUpdate", Values("txtFieldValue", New String("x"c, 41)))
         Assert.Contains("ERROR!!!  Maximum characters allowed=40; Characters entered=41", oPage.Html)
         Assert.Equal({"Edit", "ProductName", "Chang Beer"}, oPage.Rows("Datagrid2")(2))
+        oBrowser.ClickLink("Edit", 4)
+        Assert.Equal({"(3) ERROR: Invalid ""UnitPrice""!"}, oBrowser.Click("btnUpdate", Values("txtFieldValue", "cheap")).Alerts())
+        Assert.Equal({"Edit", "UnitPrice", "$19.00"}, oBrowser.Click("btnCancel").Rows("Datagrid2")(5))
         oBrowser.ClickLink("Edit", 1)
         oPage = oBrowser.Click("btnCancel")
         Assert.True(oPage.Has("Datagrid2"))
@@ -154,6 +161,17 @@ Public Class TableModeTests
         oBrowser.Click("btnQuery")
         oBrowser.ClickLink("Edit", 0, "10248")
         Assert.Equal("Cannot Edit unique_identifier field type!", oBrowser.ClickLink("Edit", 8).Alerts().Single())
+
+        ' A text key with an apostrophe.
+        OpenTable("Customers")
+        oBrowser.Click("btnSetup")
+        oBrowser.Click("btnAddNew")
+        oBrowser.Click("btnAddNew", Values("objBox0", "O'BRI", "objBox1", "O'Brien"))
+        oBrowser.ClickLink("Edit", 0, "O'BRI")
+        oBrowser.ClickLink("Edit", 1)
+        Assert.Equal({"Edit", "CompanyName", "O'Brien Sons"}, oBrowser.Click("btnUpdate", Values("txtFieldValue", "O'Brien Sons")).Rows("Datagrid2")(2))
+        oBrowser.Click("btnGrid")
+        oBrowser.ClickLink("Delete", 0, "O'BRI") ' the other tests count the sample's Customers
     End Sub
 
     <Fact>
