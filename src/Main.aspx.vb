@@ -203,7 +203,8 @@ Partial Public Class WebForm1
                         oCurrentCell = e.Item.Cells(0)
                         btn = CType(oCurrentCell.Controls(0), System.Web.UI.WebControls.LinkButton)
 
-                        sName = e.Item.Cells(3).Text
+                        ' A look-up of one field has no cell 3; its confirm names that field.
+                        sName = e.Item.Cells(Math.Min(3, e.Item.Cells.Count - 1)).Text
                         sName = sName.Replace("'", "")
 
                         btn.Attributes.Add("onclick", "return confirm('Are you Sure you want to delete " & Chr(34) & JsStringEncode(sName) & Chr(34) & "?');")

@@ -115,6 +115,10 @@ Public Class LookupModeTests
         Add(b, "Customers", "CustomerID")
         Assert.Equal({"Please specfify look-up file name!"}, b.Click("btnExecute", Values("txtLookupList", "")).Alerts())
         Assert.False(File.Exists(Path.Combine(oSite.Web, ".sql")))
+        ' A look-up of one field: its rows get their delete confirm and no error.
+        oPage = b.Click("btnExecute", Values("txtLookupList", "One"))
+        Assert.Empty(oPage.Alerts())
+        Assert.Contains("return confirm('Are you Sure you want to delete ""ALFKI""?');", Net.WebUtility.HtmlDecode(oPage.Html))
     End Sub
 
     <Fact>
