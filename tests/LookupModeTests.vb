@@ -71,7 +71,7 @@ Public Class LookupModeTests
 
         oPage = Enter().Last
         Assert.True(oPage.Has("pnlSQLMode"))
-        Assert.Equal({"Categories", "Customers", "EventLog", "Orders", "Products"}, oPage.Options("drpBaseTables"))
+        Assert.Equal({"Categories", "Customers", "EventLog", "Orders", "Products", "Shippers"}, oPage.Options("drpBaseTables"))
         Assert.Equal(oPage.Options("drpBaseTables"), oPage.Options("drpLinkTables"))
         Assert.Equal({"CategoryID", "CategoryName", "Description"}, oPage.Options("drpBaseFields"))
         Assert.Equal({"CategoryID", "CategoryName", "Description"}, oPage.Options("drpLinkFields"))

@@ -78,7 +78,7 @@ Public Class TableModeTests
     Public Sub SetupChoosesTablesFieldsSortFilterAndPageSizeAndAReloadRestoresThem()
         oSite.Connect(oBrowser)
         Dim oPage As Page = oBrowser.Click("btnSetup")
-        Assert.Equal({"Categories", "Customers", "Orders", "Products"}, oPage.Options("drpTables"))
+        Assert.Equal({"Categories", "Customers", "Orders", "Products", "Shippers"}, oPage.Options("drpTables"))
         Assert.Equal("CategoryID", oPage.Text("lblPrimaryKey"))
         Assert.Equal({"CustomerID", "CompanyName", "ContactName", "City", "Country", "Phone"}, oBrowser.Change("drpTables", "Customers").Options("drpColumns"))
         Assert.Equal("CustomerID", oBrowser.Last.Text("lblPrimaryKey"))
@@ -225,5 +225,11 @@ Public Class TableModeTests
         OpenTable("Products")
         oBrowser.Click("btnSetup")
         Assert.Contains("id=""objBox7"" type=""checkbox""", oBrowser.Click("btnAddNew").Html)
+        oBrowser.Click("btnCancel2")
+        ' The first record of an empty table whose first field is a bit.
+        OpenTable("Shippers")
+        oBrowser.Click("btnSetup")
+        Assert.Contains("id=""objBox0"" type=""checkbox""", oBrowser.Click("btnAddNew").Html)
+        Assert.Equal("1 records", oBrowser.Click("btnAddNew", Values("objBox0", "on", "objBox1", "1", "objBox2", "Speedy Express")).Text("lblNumRecs"))
     End Sub
 End Class

@@ -65,3 +65,9 @@ INSERT INTO Products VALUES (5, 'Teatime Chocolate Biscuits', 3, '10 boxes x 12 
 INSERT INTO Products VALUES (6, 'Queso Cabrales', 4, '1 kg pkg.', 21.00, 22, 30, 0);
 INSERT INTO Products VALUES (7, 'Ikura', 5, '12 - 200 ml jars', 31.00, 31, 0, 0);
 INSERT INTO Products VALUES (8, 'Gorgonzola Telino', 4, '12 - 100 g pkgs', 12.50, 0, 20, 1);
+
+-- No rows yet: the first record is added through the page.
+CREATE TABLE Shippers (
+  Active bit NOT NULL DEFAULT 1,
+  ShipperID INTEGER PRIMARY KEY,
+  CompanyName nvarchar(40) NOT NULL COLLATE NOCASE);
