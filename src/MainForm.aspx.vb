@@ -124,7 +124,11 @@ Partial Public Class WebForm1
 
                     '-------------------------------------------------- Execute the Update -------------------------------------------------------
 
-                    DbRn = cmdUpdate.ExecuteNonQuery()
+                    Try
+                        DbRn = cmdUpdate.ExecuteNonQuery()
+                    Catch ex As Exception
+                        ' A refused update changes no row and is reported below.
+                    End Try
                     If DbRn <> 1 Then
                         Response.Write("<script>alert('(4) ERROR: Updating Record!')</script>")
                     End If

@@ -360,7 +360,11 @@ Partial Public Class WebForm1
 
         myConnection.Open()
 
-        myCommand.ExecuteNonQuery()
+        Try
+            myCommand.ExecuteNonQuery()
+        Catch ex As Exception
+            Response.Write("<script>alert('ERROR! " & JsStringEncode(ex.Message) & "')</script>")
+        End Try
         myConnection.Close()
 
         Try
