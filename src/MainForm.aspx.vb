@@ -156,7 +156,6 @@ Partial Public Class WebForm1
                 Dim objLabel2 As Label
                 Dim objList As DropDownList
                 Dim sConStr, sKey, sTemp3 As String
-                Dim sTemp2, sTemp As String
                 Dim i As Integer
                 Dim dt As DataTable
                 Dim cn2 As SqlClient.SqlConnection
@@ -301,10 +300,6 @@ Partial Public Class WebForm1
                         For Each sKey In LookupHash.Keys
                             sTemp3 = drpSelectedFields2.Items(i).Value.Substring(drpSelectedFields2.Items(i).Value.IndexOf(",") + 1)
                             sTemp3 = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf(" ON "))
-                            sTemp2 = drpSelectedFields2.Items(i).Value.Substring(drpSelectedFields2.Items(i).Value.IndexOf("=") + 1)
-                            sTemp = sTemp2.Substring(sTemp2.IndexOf(".") + 1)
-                            sTemp = sTemp.Remove(0, 1)
-                            sTemp = sTemp.Remove(sTemp.Length - 1, 1)
 
                             If sKey = sTemp3 Then
                                 sSQL = sSQL + drpSelectedFields2.Items(i).Text.Substring(drpSelectedFields2.Items(i).Text.IndexOf(".") + 1) + "="
@@ -546,9 +541,6 @@ Partial Public Class WebForm1
 
                     sTemp3 = drpSelectedFields2.Items(i).Value.Substring(posEnd + 4, posStart - posEnd - 4)
                     sTemp3 = sTemp3.Substring(sTemp3.IndexOf(".") + 1)
-                    ConName = sTemp3.Substring(sTemp3.IndexOf(".") + 1)
-                    ConName = ConName.Remove(0, 1)
-                    ConName = ConName.Remove(ConName.Length - 1, 1)
 
                     If key = sTemp5 Then
                         FieldNames = FieldNames + sTemp3 + ","
