@@ -116,7 +116,7 @@ Partial Public Class WebForm1
                             '---------------OBTAIN FIELDNAME FROM LABELS
                             sFieldList = sFieldList + "[" + oCheck.Text + "],"
                             '---------------ADD FIELD VALUE FROM TEXTBOX
-                            If hshFieldType(oCheck.Text) = 11 Then '---bit fields
+                            If hshFieldType(oCheck.Text) = OleDb.OleDbType.Boolean Then '---bit fields
                                 oCheckBox = CType(Me.Page.FindControl("objBox" & i.ToString()), CheckBox)
                                 sFieldValues = sFieldValues + Convert.ToDecimal(oCheckBox.Checked).ToString + ","
                             Else
@@ -125,7 +125,7 @@ Partial Public Class WebForm1
                                     sFieldValue = oTextBox.Text
 
                                     Select Case hshFieldType(oCheck.Text)
-                                        Case 129, 130, 135
+                                        Case OleDb.OleDbType.Char, OleDb.OleDbType.WChar, OleDb.OleDbType.DBTimeStamp
                                             GetFieldTypeAndSize(sTableName, oCheck.Text, nFieldType, nFieldSize)
 
                                             If sFieldValue.Length >= nFieldSize Then
@@ -258,7 +258,7 @@ Partial Public Class WebForm1
                         If drpSelectedFields2.Items(i).Value.IndexOf("] ON [") = -1 Then
 
                             Select Case hshFieldType(oLabel.Text)
-                                Case 11
+                                Case OleDb.OleDbType.Boolean
                                     Try
 
                                         oCheckBox = CType(Me.Page.FindControl("objBox" & i.ToString), CheckBox)
@@ -281,7 +281,7 @@ Partial Public Class WebForm1
                                             sFieldList = sFieldList + "[" + oLabel.Text + "],"
 
                                             Select Case hshFieldType(oLabel.Text)
-                                                Case 129, 130, 135
+                                                Case OleDb.OleDbType.Char, OleDb.OleDbType.WChar, OleDb.OleDbType.DBTimeStamp
                                                     GetFieldTypeAndSize(CType(Session("BaseTable"), String), oLabel.Text, nFieldType, nFieldSize)
 
                                                     If sFieldValue.Length >= nFieldSize Then
@@ -293,7 +293,7 @@ Partial Public Class WebForm1
                                                     sFieldValues = sFieldValues + sParamName + ","
 
                                                     '--DATE CHECKING
-                                                    If hshFieldType(oLabel.Text) = 135 Then
+                                                    If hshFieldType(oLabel.Text) = OleDb.OleDbType.DBTimeStamp Then
 
                                                         Try
                                                             Dim dtex As Date = CDate(sFieldValue)
@@ -355,7 +355,7 @@ Partial Public Class WebForm1
                                     sValue1 = hshList(sKey)
 
                                     Select Case hshFieldType(sPrimaryKey1)
-                                        Case 130
+                                        Case OleDb.OleDbType.WChar
                                             sValue1 = sValue1.Replace("'", "''")
                                             sFieldValues = sFieldValues + "'" + sValue1 + "',"
 

@@ -51,7 +51,7 @@ Partial Public Class WebForm1
                 GetFieldTypeAndSize(Session("BaseTable"), sPrimaryKey2, FieldType, FieldSize)
 
                 Select Case FieldType
-                    Case 129, 130, 135
+                    Case OleDbType.Char, OleDbType.WChar, OleDbType.DBTimeStamp
 
                         If chkCriteria.Checked Then
                             mySQLCommand += " AND " & sPrimaryKey & "=@Rec_ID"
@@ -127,7 +127,7 @@ Partial Public Class WebForm1
                                 Dim oSelected As ListItem = objDropDownBox.Items.FindByText(rsData.Item(DataCounter).ToString)
                                 If Not oSelected Is Nothing Then oSelected.Selected = True
                             Else
-                                If FieldType = 11 Then
+                                If FieldType = OleDbType.Boolean Then
                                     newCheckBox = New CheckBox
                                     newCheckBox.ID = "objBox" & iCount.ToString
                                 Else
@@ -138,37 +138,37 @@ Partial Public Class WebForm1
                                 objLabel.ID = "objLabel" & iCount.ToString
 
                                 If rsData.IsDBNull(DataCounter).ToString = True Then
-                                    If FieldType <> 11 Then
+                                    If FieldType <> OleDbType.Boolean Then
                                         objBox.Text = ""
                                     End If
                                 Else
                                     Select Case FieldType
-                                        Case 2
+                                        Case OleDbType.SmallInt
                                             objBox.Text = rsData.GetValue(DataCounter)
-                                        Case 3
+                                        Case OleDbType.Integer
                                             objBox.Text = rsData.GetValue(DataCounter)
-                                        Case 5
+                                        Case OleDbType.Double
                                             objBox.Text = rsData.GetValue(DataCounter)
-                                        Case 6
+                                        Case OleDbType.Currency
                                             objBox.Text = String.Format("{0:0.00}", rsData.Item(DataCounter))
-                                        Case 11
+                                        Case OleDbType.Boolean
                                             newCheckBox.Checked = rsData.Item(DataCounter)
-                                        Case 17
+                                        Case OleDbType.UnsignedTinyInt
                                             objBox.Text = rsData.GetValue(DataCounter)
-                                        Case 20
+                                        Case OleDbType.BigInt
                                             objBox.Text = rsData.GetValue(DataCounter)
-                                        Case 135
+                                        Case OleDbType.DBTimeStamp
                                             objBox.Text = String.Format("{0:d}", rsData.Item(DataCounter))
-                                        Case 12, 72, 128
+                                        Case OleDbType.Variant, OleDbType.Guid, OleDbType.Binary
                                         Case Else
                                             objBox.Text = rsData.GetValue(DataCounter)
                                     End Select
                                 End If
 
 
-                                If FieldType = 11 Then
+                                If FieldType = OleDbType.Boolean Then
                                     ' a check box keeps its own size
-                                ElseIf objLabel.Text = sPrimaryKey2 Or FieldType = 12 Or FieldType = 72 Or FieldType = 128 Then
+                                ElseIf objLabel.Text = sPrimaryKey2 Or FieldType = OleDbType.Variant Or FieldType = OleDbType.Guid Or FieldType = OleDbType.Binary Then
                                     objBox.Width = New Unit(50)
                                     objBox.Enabled = False
                                 ElseIf FieldSize >= 255 Then
@@ -185,7 +185,7 @@ Partial Public Class WebForm1
 
                                 PlaceHolder1.Controls.Add(objLabel)
                                 PlaceHolder1.Controls.Add(New LiteralControl(": "))
-                                If FieldType = 11 Then
+                                If FieldType = OleDbType.Boolean Then
                                     PlaceHolder1.Controls.Add(newCheckBox)
                                 Else
                                     PlaceHolder1.Controls.Add(objBox)
@@ -270,7 +270,7 @@ Partial Public Class WebForm1
                             Else
                                 objLabel.ID = "objLabel" & iCount.ToString
 
-                                If FieldType = 11 Then
+                                If FieldType = OleDbType.Boolean Then
                                     newCheckBox = New CheckBox
                                     newCheckBox.ID = "objBox" & iCount.ToString
                                 Else
@@ -279,8 +279,8 @@ Partial Public Class WebForm1
                                 End If
 
                                 Select Case FieldType
-                                    Case 11 ' a check box keeps its own size
-                                    Case 12, 72, 128
+                                    Case OleDbType.Boolean ' a check box keeps its own size
+                                    Case OleDbType.Variant, OleDbType.Guid, OleDbType.Binary
                                         objBox.Width = New Unit(50)
                                         objBox.Enabled = False
                                     Case Else
@@ -293,7 +293,7 @@ Partial Public Class WebForm1
                                         ElseIf FieldSize <= 4 Then
                                             objBox.Width = New Unit(100)
                                             '24 Sep 98 -- specific code for 'date' fields
-                                        ElseIf FieldType = 135 Then
+                                        ElseIf FieldType = OleDbType.DBTimeStamp Then
                                             objBox.Width = New Unit(5 * FieldSize)
                                             objBox.Text = Today
                                         Else
@@ -304,7 +304,7 @@ Partial Public Class WebForm1
                                 PlaceHolder1.Controls.Add(objLabel)
                                 PlaceHolder1.Controls.Add(New LiteralControl(": "))
 
-                                If FieldType = 11 Then
+                                If FieldType = OleDbType.Boolean Then
                                     PlaceHolder1.Controls.Add(newCheckBox)
                                 Else
                                     PlaceHolder1.Controls.Add(objBox)

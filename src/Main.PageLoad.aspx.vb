@@ -244,7 +244,7 @@ Partial Public Class WebForm1
                 Dim sPKField As String = CStr(Session.Item("PrimaryKeyName"))
 
                 For i = 0 To drdrMain.FieldCount - 1
-                    If hshFieldType.Item(drdrMain.GetName(i)) <> CInt(OleDb.OleDbType.Variant) And hshFieldType.Item(drdrMain.GetName(i)) <> CInt(OleDb.OleDbType.Guid) And hshFieldType.Item(drdrMain.GetName(i)) <> 128 Then
+                    If hshFieldType.Item(drdrMain.GetName(i)) <> OleDb.OleDbType.Variant And hshFieldType.Item(drdrMain.GetName(i)) <> OleDb.OleDbType.Guid And hshFieldType.Item(drdrMain.GetName(i)) <> OleDb.OleDbType.Binary Then
                         If hshFieldSize.Item(drdrMain.GetName(i)) = Nothing Then
                             iLen = 0
                         Else

@@ -323,21 +323,21 @@ Partial Public Class WebForm1
                     rowDetails(1) = System.DBNull.Value
                 Else
                     Select Case hshFieldType(dr.GetName(I))
-                        Case 2
+                        Case OleDb.OleDbType.SmallInt
                             rowDetails(1) = dr.GetValue(I)
-                        Case 3
+                        Case OleDb.OleDbType.Integer
                             rowDetails(1) = dr.GetValue(I)
-                        Case 5
+                        Case OleDb.OleDbType.Double
                             rowDetails(1) = dr.GetValue(I)
-                        Case 6
+                        Case OleDb.OleDbType.Currency
                             rowDetails(1) = Format(dr.GetValue(I), "c")
-                        Case 11
+                        Case OleDb.OleDbType.Boolean
                             rowDetails(1) = Convert.ToInt16(dr.GetValue(I))
-                        Case 17
+                        Case OleDb.OleDbType.UnsignedTinyInt
                             rowDetails(1) = dr.GetValue(I)
-                        Case 20
+                        Case OleDb.OleDbType.BigInt
                             rowDetails(1) = dr.GetValue(I)
-                        Case 135
+                        Case OleDb.OleDbType.DBTimeStamp
                             rowDetails(1) = Format(dr.GetValue(I), "d")
                         Case Else
                             rowDetails(1) = dr.GetValue(I)
@@ -421,7 +421,7 @@ Partial Public Class WebForm1
                 End If
                 nFs = Convert.ToInt32(dtSchema.Rows(I).Item(13))
                 If nFs > 255 Then
-                    If nFt = 12 Or nFt = 72 Or nFt = 128 Then
+                    If nFt = OleDb.OleDbType.Variant Or nFt = OleDb.OleDbType.Guid Or nFt = OleDb.OleDbType.Binary Then
                         nFs = 0
                     Else
                         nFs = 255

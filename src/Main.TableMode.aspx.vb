@@ -401,7 +401,7 @@ Partial Public Class WebForm1
             Session("PrimaryKeyOrdinal") = 0
             drpSelectedFields.Items.Add(sPrimaryKeyName)
             nColumn = 0
-            Do While Me.hshFieldType(Me.drpColumns.Items(nColumn).Text) = 12 Or Me.hshFieldType(Me.drpColumns.Items(nColumn).Text) = 72 Or Me.hshFieldType(Me.drpColumns.Items(nColumn).Text) = 128 Or Me.drpColumns.Items(nColumn).Text = sPrimaryKeyName
+            Do While Me.hshFieldType(Me.drpColumns.Items(nColumn).Text) = OleDbType.Variant Or Me.hshFieldType(Me.drpColumns.Items(nColumn).Text) = OleDbType.Guid Or Me.hshFieldType(Me.drpColumns.Items(nColumn).Text) = OleDbType.Binary Or Me.drpColumns.Items(nColumn).Text = sPrimaryKeyName
                 nColumn = nColumn + 1
             Loop
             Dim ValueIfNotFound As System.Web.UI.WebControls.ListItem

@@ -56,7 +56,7 @@ Partial Public Class WebForm1
 
                         '------------------------------------ STRING, DATETIME, SMALLDATETIME -----------------------------------------------------------
 
-                        Case 129, 130, 135
+                        Case OleDb.OleDbType.Char, OleDb.OleDbType.WChar, OleDb.OleDbType.DBTimeStamp
                             sSQL = "Update [" + sTableName + "] SET [" + sFieldName + "] = @FieldValue WHERE " + sKeyName + "=@KeyValue"
 
                             '------------------------------------ NUMBERS ----------------------------------------------------------------------------
@@ -77,35 +77,35 @@ Partial Public Class WebForm1
                         Select Case hshFieldType(sFieldName)
 
                             '-------------------------------- INT2 -------------------------------
-                            Case 2 ' DbType.int16
+                            Case OleDb.OleDbType.SmallInt
                                 cmdUpdate.Parameters.Add("@FieldValue", Convert.ToInt16(Me.txtFieldValue.Text))
 
                                 '-------------------------------- INT4 -------------------------------
-                            Case 3 'DbType.Int32
+                            Case OleDb.OleDbType.Integer
                                 cmdUpdate.Parameters.Add("@FieldValue", Convert.ToInt32(Me.txtFieldValue.Text))
 
                                 '-------------------------------- FLOAT4 -----------------------------
-                            Case 5 'DbType.Double
+                            Case OleDb.OleDbType.Double
                                 cmdUpdate.Parameters.Add("@FieldValue", Convert.ToDouble(Me.txtFieldValue.Text))
 
                                 '-------------------------------- CURRENCY ---------------------------
-                            Case 6 'DbType.Decimal
+                            Case OleDb.OleDbType.Currency
                                 cmdUpdate.Parameters.Add("@FieldValue", Convert.ToDecimal(Me.txtFieldValue.Text))
 
                                 '-------------------------------- BIT --------------------------------
-                            Case 11 'DbType.Boolean
+                            Case OleDb.OleDbType.Boolean
                                 cmdUpdate.Parameters.Add("@FieldValue", Me.chkValue.Checked)
 
                                 '-------------------------------- TINYINT ----------------------------
-                            Case 17 'DbType.Int16
+                            Case OleDb.OleDbType.UnsignedTinyInt
                                 cmdUpdate.Parameters.Add("@FieldValue", Convert.ToInt16(Me.txtFieldValue.Text))
 
                                 '-------------------------------- INT8 -------------------------------
-                            Case 20 'DbType.Int64
+                            Case OleDb.OleDbType.BigInt
                                 cmdUpdate.Parameters.Add("@FieldValue", Convert.ToInt64(Me.txtFieldValue.Text))
 
                                 '-------------------------------- DATETIME ------------
-                            Case 135
+                            Case OleDb.OleDbType.DBTimeStamp
                                 cmdUpdate.Parameters.Add("@FieldValue", Convert.ToDateTime(Me.txtFieldValue.Text))
 
                                 '-------------------------------- DEFAULT (Leave as string - if your DB can convert) --------------------------------------------
@@ -234,7 +234,7 @@ Partial Public Class WebForm1
 
                         Select Case hshFieldType(objLabel2.Text)
 
-                            Case 11 ' In case of data type bit...
+                            Case OleDb.OleDbType.Boolean ' In case of data type bit...
                                 Try
                                     chkbox = CType(Page.FindControl("objBox" + i.ToString), CheckBox)
                                     sSQL = sSQL + "[" + objLabel2.Text + "]=" + CStr(Convert.ToDecimal(chkbox.Checked)) + ","
@@ -260,11 +260,11 @@ Partial Public Class WebForm1
 
                                             '----------------------------------- STRING, DATETIME, SMALLDATETIME -----------------------------------------------------------
 
-                                            Case 129, 130, 135
+                                            Case OleDb.OleDbType.Char, OleDb.OleDbType.WChar, OleDb.OleDbType.DBTimeStamp
                                                 sSQL = sSQL + "@p" + i.ToString + ","
                                                 sqlParams("@p" + i.ToString) = newText
 
-                                                If hshFieldType(objLabel2.Text) = 135 Then
+                                                If hshFieldType(objLabel2.Text) = OleDb.OleDbType.DBTimeStamp Then
                                                     Try
                                                         valueTime = CDate(newText)
                                                     Catch ex
@@ -275,7 +275,7 @@ Partial Public Class WebForm1
                                                 End If
 
                                                 '----------------------------------- BIT ---------------------------------------------------------------------------------------
-                                            Case 11
+                                            Case OleDb.OleDbType.Boolean
                                                 Me.sSQL = Me.sSQL + "[" + objLabel2.Text + "]=" + fvalue.Text
 
                                                 '----------------------------------- NUMBERS -----------------------------------------------------------------------------------
@@ -329,7 +329,7 @@ Partial Public Class WebForm1
 
                     '------------------------------------ STRING, DATETIME, SMALLDATETIME -----------------------------------------------------------
 
-                    Case 129, 130, 135
+                    Case OleDb.OleDbType.Char, OleDb.OleDbType.WChar, OleDb.OleDbType.DBTimeStamp
                         sSQL = sSQL + " WHERE " + lookupKey + "=@KeyValue"
 
                         '------------------------------------ NUMBERS ----------------------------------------------------------------------------
@@ -457,7 +457,7 @@ Partial Public Class WebForm1
 
                 Select Case hshFieldType(objLabel2.Text)
 
-                    Case 11 ' In case of data type bit...
+                    Case OleDb.OleDbType.Boolean ' In case of data type bit...
                         Try
                             chkbox = CType(Page.FindControl("objBox" + i.ToString), CheckBox)
                             newText = chkbox.Text.Replace("'", "''")
@@ -485,14 +485,14 @@ Partial Public Class WebForm1
 
                                     Select Case hshFieldType(objLabel2.Text)
                                         '-------------------------------------------- CHAR AND VARCHAR -------------------------------------------------------
-                                        Case 129, 130, 135
+                                        Case OleDb.OleDbType.Char, OleDb.OleDbType.WChar, OleDb.OleDbType.DBTimeStamp
                                             GetFieldTypeAndSize(Session("BaseTable"), objLabel2.Text, FieldType, FieldDimension)
                                             If newText.Length >= FieldDimension Then newText = newText.Substring(0, FieldDimension)
 
                                             FieldValues = FieldValues + "@p" + i.ToString + ","
                                             sqlParams("@p" + i.ToString) = newText
 
-                                            If hshFieldType(objLabel2.Text) = 135 Then
+                                            If hshFieldType(objLabel2.Text) = OleDb.OleDbType.DBTimeStamp Then
                                                 Try
                                                     valueTime = CDate(newText)
                                                 Catch ex As Exception

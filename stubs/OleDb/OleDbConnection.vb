@@ -90,22 +90,22 @@ Namespace Global.System.Data.OleDb
         ' The numbers the provider gives SQL Server's types (DBTYPE values, which OleDbType shares).
         Private Shared Function OleDbTypeOf(ByVal sType As String) As Integer
             Select Case sType.ToLowerInvariant()
-                Case "smallint" : Return 2
-                Case "int" : Return 3
-                Case "real" : Return 4
-                Case "float" : Return 5
-                Case "money", "smallmoney" : Return 6
-                Case "bit" : Return 11
-                Case "sql_variant" : Return 12
-                Case "tinyint" : Return 17
-                Case "bigint" : Return 20
-                Case "uniqueidentifier" : Return 72
-                Case "binary", "varbinary", "image", "timestamp" : Return 128
-                Case "char", "varchar", "text" : Return 129
-                Case "nchar", "nvarchar", "ntext" : Return 130
-                Case "decimal", "numeric" : Return 131
-                Case "datetime", "smalldatetime" : Return 135
-                Case Else : Return 12
+                Case "smallint" : Return OleDbType.SmallInt
+                Case "int" : Return OleDbType.Integer
+                Case "real" : Return OleDbType.Single
+                Case "float" : Return OleDbType.Double
+                Case "money", "smallmoney" : Return OleDbType.Currency
+                Case "bit" : Return OleDbType.Boolean
+                Case "sql_variant" : Return OleDbType.Variant
+                Case "tinyint" : Return OleDbType.UnsignedTinyInt
+                Case "bigint" : Return OleDbType.BigInt
+                Case "uniqueidentifier" : Return OleDbType.Guid
+                Case "binary", "varbinary", "image", "timestamp" : Return OleDbType.Binary
+                Case "char", "varchar", "text" : Return OleDbType.Char
+                Case "nchar", "nvarchar", "ntext" : Return OleDbType.WChar
+                Case "decimal", "numeric" : Return OleDbType.Decimal
+                Case "datetime", "smalldatetime" : Return OleDbType.DBTimeStamp
+                Case Else : Return OleDbType.Variant
             End Select
         End Function
     End Class
