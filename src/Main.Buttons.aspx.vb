@@ -6,7 +6,7 @@ Partial Public Class WebForm1
     Inherits System.Web.UI.Page
 
 
-    Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click 'btnCancel_Click : Cancel
+    Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
 
         Select Case Session("Mode")
 
@@ -30,7 +30,6 @@ Partial Public Class WebForm1
 
 
     Private Sub CustomValidator1_ServerValidate(ByVal source As Object, ByVal args As System.Web.UI.WebControls.ServerValidateEventArgs) Handles CustomValidator1.ServerValidate
-        'CustomValidator1_ServerValidate
 
         Dim sFieldValue As String
         Dim nFieldSize As Integer
@@ -52,14 +51,12 @@ Partial Public Class WebForm1
 
 
     Private Sub DataGrid1_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DataGrid1.SelectedIndexChanged
-        'DataGrid1_SelectedIndexChanged
 
 
     End Sub
 
 
     Private Sub btnAddNew_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAddNew.Click
-        'btnAddNew_Click
 
         Dim PrimaryKeyName As String
         Dim i As Integer
@@ -417,7 +414,6 @@ Partial Public Class WebForm1
 
 
     Private Sub btnGrid_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnGrid.Click
-        'btnGrid_Click : Back to Grid
 
         Session("CurrentPageIndex") = DataGrid1.CurrentPageIndex
         Response.Redirect("Main.aspx")
@@ -425,7 +421,7 @@ Partial Public Class WebForm1
     End Sub
 
 
-    Private Sub btnChangeDB_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnChangeDB.Click 'btnChangeDB_Click : Change DB
+    Private Sub btnChangeDB_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnChangeDB.Click
 
         sServerName = txtServerName.Text
         sDatabase = txtDatabase.Text
@@ -461,7 +457,6 @@ Partial Public Class WebForm1
 
 
     Private Sub btnSQLMode_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSQLMode.Click
-        'btnSQLMode_Click : SQL Mode
 
         If sEdition <> "Professional Edition" And Session("Trial") = False Then
             Response.Write("<script>alert('Sorry! Look-up mode is only available in the Professional Edition!')</script>")
@@ -478,7 +473,7 @@ Partial Public Class WebForm1
     End Sub
 
 
-    Private Sub btnTableMode_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnTableMode.Click 'btnTableMode_Click : Table Mode
+    Private Sub btnTableMode_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnTableMode.Click
 
         Dim MySetup As New FILE_IO
 
@@ -503,7 +498,6 @@ Partial Public Class WebForm1
     End Sub
 
     Private Sub drpLinkTables_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles drpLinkTables.SelectedIndexChanged
-        'drpLinkTables_SelectedIndexChanged
 
         GetTableFields(drpBaseTables.Items(drpLinkTables.SelectedIndex).ToString, 1)
 
@@ -511,7 +505,6 @@ Partial Public Class WebForm1
 
 
     Private Sub btnLink_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLink.Click
-        'btnLink_Click : Create Table Relationship
 
         Dim sTo As String
         Dim sFrom As String
@@ -525,7 +518,6 @@ Partial Public Class WebForm1
 
 
     Private Function SaveSQL() As Boolean
-        'SAVING SQL
 
         Dim i As Integer
         Dim sSQL1 As String

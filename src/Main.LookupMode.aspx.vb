@@ -5,11 +5,6 @@ Imports System.Web.UI.WebControls
 Partial Class WebForm1
     Inherits System.Web.UI.Page
 
-#Region " Web Form Designer Generated Code "
-
-#End Region
-
-
     ' Save the item elements of the look-up list to a line-delimited file,
     ' <database name>-LookupList.lst) on the server.
     Private Sub SaveLookUpFiles()

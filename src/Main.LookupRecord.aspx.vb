@@ -6,9 +6,6 @@ Imports System.Web.UI.WebControls
 Partial Public Class WebForm1
     Inherits System.Web.UI.Page
 
-#Region "Form Designer"
-
-#End Region
 #Region "Functions and Subroutines"
     Private Sub GetLookupDetails(ByVal sRec_ID As String)
 
@@ -83,14 +80,11 @@ Partial Public Class WebForm1
                         lblName = _
                             drpSelectedFields2.Items(iCount).Text.Substring(drpSelectedFields2.Items(iCount).Text.IndexOf(".") + 1)
 
-                        'Lookup Process 1.2
                         'Check if field is a Mapping Field - as the Value will contain "] ON ["
-                        'Lookup Process 1.6
                         If drpSelectedFields2.Items(iCount).Value.IndexOf("] ON [") = -1 Then
                             objLabel = New Label
                             objLabel.Font.Italic = True
                             objLabel.Font.Bold = True
-                            'Lookup Process 1.2
                             objLabel.Text = rsData.GetName(DataCounter)
                             GetFieldTypeAndSize(Session("BaseTable"), objLabel.Text, FieldType, FieldSize)
 
@@ -226,15 +220,12 @@ Partial Public Class WebForm1
                         lblName = _
                             drpSelectedFields2.Items(iCount).Text.Substring(drpSelectedFields2.Items(iCount).Text.IndexOf(".") + 1)
 
-                        'Lookup Process 1.3
                         'Check if field is a Mapping Field - as the Value will contain "] ON ["
-                        'Lookup Process 1.7
                         If drpSelectedFields2.Items(iCount).Value.IndexOf("] ON [") = -1 Then
 
                             objLabel = New Label
                             objLabel.Font.Italic = True
                             objLabel.Font.Bold = True
-                            'Lookup Process 1.3
                             objLabel.Text = rsData.GetName(DataCounter)
                             GetFieldTypeAndSize(Session("BaseTable"), objLabel.Text, FieldType, FieldSize)
 

@@ -276,8 +276,6 @@ Partial Public Class WebForm1
 #Region "Grid1 Events"
 
     Private Function GetDetails(ByVal sTable As String, ByVal sRec_ID As String) As System.Collections.ICollection
-        ' Data.SqlClient Namespace
-        ' 1. Create Connection String
         Dim cmd As SqlCommand
         Dim dr As SqlDataReader
         Dim rowDetails As DataRow
@@ -290,7 +288,6 @@ Partial Public Class WebForm1
         Session("Table") = sTable
         Session("Rec_ID") = sRec_ID
 
-        ' 2. Create SQL Statement
         Dim conn As New SqlConnection(strConn)
 
         sPKName = Session("PrimaryKeyName")
@@ -303,7 +300,6 @@ Partial Public Class WebForm1
         cmd.Parameters.Add(New SqlParameter("@Rec_ID", sRec_ID))
         cmd.CommandType = CommandType.Text
 
-        ' 3. Create a datareader we run the command
         dr = cmd.ExecuteReader
 
         dt.Columns.Add(New DataColumn("Field Name", GetType(System.String)))
@@ -311,7 +307,6 @@ Partial Public Class WebForm1
         dt.Columns(0).ReadOnly = True
         dt.Columns(1).ReadOnly = True
 
-        ' 5. Release Resources
         Try
             dr.Read()
             hshFieldType = Session("hshFieldType")
