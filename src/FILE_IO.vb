@@ -69,8 +69,7 @@ Public Class FILE_IO
                     ";password=" & sPWD & ";data source=" & sSvr & _
                     ";persist security info=False;initial catalog=" & sDB
             Catch ex As InvalidCastException
-                Dim sException As InvalidCastException = CType(ex, InvalidCastException)
-                Throw New System.Data.StrongTypingException(sException.ToString, sException)
+                Throw New System.Data.StrongTypingException(ex.ToString, ex)
             Finally
                 If Not objStreamReader Is Nothing Then objStreamReader.Close()
             End Try

@@ -34,7 +34,7 @@ Partial Public Class WebForm1
         Dim sFieldValue As String
         Dim nFieldSize As Integer
 
-        sFieldValue = CType(args.Value, String)
+        sFieldValue = args.Value
         nFieldSize = CType(Session("FieldSize"), Integer)
         If sFieldValue.Length > nFieldSize Then
             args.IsValid = False
@@ -337,7 +337,6 @@ Partial Public Class WebForm1
                                 n = drpSelectedFields2.Items(i).Value.IndexOf(" ON ")
                                 m = drpSelectedFields2.Items(i).Value.IndexOf("=")
 
-                                sTableField = drpSelectedFields2.Items(i).Value.Substring(drpSelectedFields2.Items(i).Value.IndexOf(",") + 1)
                                 sTableField = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf(" ON "))
 
                                 sLookupTable = drpSelectedFields2.Items(i).Value.Substring(n + 4, m - n - 4)
@@ -381,11 +380,10 @@ Partial Public Class WebForm1
 
                     oInsertCommand.CommandText = sSQL
                     oInsertCommand.Connection = oConnect
-                    oCommand = oInsertCommand
                     oConnect.Open()
 
                     Try
-                        i = oCommand.ExecuteNonQuery
+                        i = oInsertCommand.ExecuteNonQuery
                         Response.Redirect("Main.aspx")
 
                     Catch eAbort As System.Threading.ThreadAbortException
@@ -402,7 +400,6 @@ Partial Public Class WebForm1
 
                     Finally
                         oConnect.Close()
-                        Session("Operation") = Nothing
                         Session("Operation") = Nothing
                     End Try
 

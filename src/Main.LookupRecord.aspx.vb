@@ -97,7 +97,7 @@ Partial Public Class WebForm1
                                 Dim myConnection2 As SqlConnection = New SqlConnection(sConnect)
                                 myConnection2.Open()
 
-                                Dim objCommand3 As Object = New SqlCommand("SELECT " & QuoteIdentifier(lblName) & " FROM " & QuoteIdentifier(tblName) _
+                                Dim objCommand3 As SqlCommand = New SqlCommand("SELECT " & QuoteIdentifier(lblName) & " FROM " & QuoteIdentifier(tblName) _
                                     & " ORDER BY " & QuoteIdentifier(lblName), myConnection2)
                                 'Get DropdownList of all Keynumbers from FirstTable
                                 objCommand3.CommandType = CommandType.Text
@@ -131,7 +131,7 @@ Partial Public Class WebForm1
 
                                 objLabel.ID = "objLabel" & iCount.ToString
 
-                                If rsData.IsDBNull(DataCounter).ToString = True Then
+                                If rsData.IsDBNull(DataCounter) Then
                                     If FieldType <> OleDbType.Boolean Then
                                         objBox.Text = ""
                                     End If
@@ -238,7 +238,7 @@ Partial Public Class WebForm1
                                 Dim myConnection2 As SqlConnection = New SqlConnection(sConnect)
                                 myConnection2.Open()
 
-                                Dim objCommand3 As Object = New SqlCommand("SELECT " & QuoteIdentifier(lblName) & " FROM " & QuoteIdentifier(tblName) _
+                                Dim objCommand3 As SqlCommand = New SqlCommand("SELECT " & QuoteIdentifier(lblName) & " FROM " & QuoteIdentifier(tblName) _
                                     & " ORDER BY " & QuoteIdentifier(lblName), myConnection2)
                                 'Get DropdownList of all Keynumbers from FirstTable
                                 objCommand3.CommandType = CommandType.Text

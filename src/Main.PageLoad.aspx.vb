@@ -263,7 +263,7 @@ Partial Public Class WebForm1
                         lblField.Font.Bold = True
                         lblField.Text = drdrMain.GetName(i)
                         Dim bIsDBNull As Boolean = bHasRow AndAlso drdrMain.IsDBNull(i)
-                        If CBool(bIsDBNull.ToString) Then
+                        If bIsDBNull Then
                             If hshFieldType.Item(drdrMain.GetName(i)) <> OleDb.OleDbType.Boolean Then txtBox.Text = ""
                         Else
                             Select Case hshFieldType.Item(drdrMain.GetName(i))

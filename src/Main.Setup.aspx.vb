@@ -314,7 +314,7 @@ Partial Public Class WebForm1
                 rowDetails = dt.NewRow
                 rowDetails(0) = dr.GetName(I)
                 hshRetCol(I) = rowDetails(0)
-                If dr.IsDBNull(I).ToString = True Then
+                If dr.IsDBNull(I) Then
                     rowDetails(1) = System.DBNull.Value
                 Else
                     Select Case hshFieldType(dr.GetName(I))

@@ -197,9 +197,9 @@ Partial Public Class WebForm1
                         '------------------------------------------------- Extract data ------------------------------------------------------
 
                         If dt.Rows.Count > 0 Then
-                            Dim pkname As Object = dt.Rows(0).Item(3).ToString
-                            Dim selectedText As String = CType(objList, ListControl).Items(objList.SelectedIndex).Text
-                            Dim selectedValue As String = CType(objList, ListControl).SelectedValue.Replace("'", "''")
+                            Dim pkname As String = dt.Rows(0).Item(3).ToString
+                            Dim selectedText As String = objList.Items(objList.SelectedIndex).Text
+                            Dim selectedValue As String = objList.SelectedValue.Replace("'", "''")
 
 
                             sSQL = "SELECT [" & pkname & "] FROM " & sTemp3 & " WHERE " & ConName & "='" & selectedValue & "'"
@@ -298,7 +298,6 @@ Partial Public Class WebForm1
                     Else
                         '------------------------------- Parse the values -------------------------------------------
                         For Each sKey In LookupHash.Keys
-                            sTemp3 = drpSelectedFields2.Items(i).Value.Substring(drpSelectedFields2.Items(i).Value.IndexOf(",") + 1)
                             sTemp3 = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf(" ON "))
 
                             If sKey = sTemp3 Then
@@ -411,9 +410,9 @@ Partial Public Class WebForm1
                 '------------------------------------------------- Extract data ------------------------------------------------------
 
                 If dt.Rows.Count > 0 Then
-                    Dim pkname As Object = dt.Rows(0).Item(3).ToString
-                    Dim selectedText As String = CType(objList, ListControl).Items(objList.SelectedIndex).Text
-                    Dim selectedValue As String = CType(objList, ListControl).SelectedValue.Replace("'", "''")
+                    Dim pkname As String = dt.Rows(0).Item(3).ToString
+                    Dim selectedText As String = objList.Items(objList.SelectedIndex).Text
+                    Dim selectedValue As String = objList.SelectedValue.Replace("'", "''")
 
 
                     sSQL = "SELECT [" & pkname & "] FROM " & sTemp3 & " WHERE " & ConName & "='" & selectedValue & "'"
@@ -535,7 +534,6 @@ Partial Public Class WebForm1
                     Dim posEnd, posStart As Integer
                     posEnd = drpSelectedFields2.Items(i).Value.IndexOf(" ON ")
                     posStart = drpSelectedFields2.Items(i).Value.IndexOf("=")
-                    sTemp5 = drpSelectedFields2.Items(i).Value.Substring(drpSelectedFields2.Items(i).Value.IndexOf(",") + 1)
                     sTemp5 = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf(" ON "))
 
 

@@ -362,8 +362,6 @@ Partial Public Class WebForm1
 
         Dim oCon As SqlConnection
 
-        Dim sTempTableName As String
-
         Dim oFieldType As Object
         Dim sTempFieldType As String
 
@@ -422,7 +420,6 @@ Partial Public Class WebForm1
 
             Session("FieldSize") = nFieldSize
 
-            sTempTableName = CType(Session("Table"), String)
             sConnect = CStr(Session("ConnectString"))
 
             oCon = New SqlConnection(sConnect)
@@ -431,7 +428,7 @@ Partial Public Class WebForm1
 
             ' Table and column names are wrapped in brackets. The record id is sent as the @RecId
             ' parameter rather than joined into the text.
-            sSQL = "SELECT [" & hshRetCol(e.Item.ItemIndex) & "] FROM [" & sTempTableName & "] WHERE " & sPrimaryKeyName & "=@RecId"
+            sSQL = "SELECT [" & hshRetCol(e.Item.ItemIndex) & "] FROM [" & sTableName & "] WHERE " & sPrimaryKeyName & "=@RecId"
 
             oCmd = New SqlCommand(sSQL, oCon)
             oCmd.CommandType = CommandType.Text
@@ -446,7 +443,7 @@ Partial Public Class WebForm1
 
             bIsDbNull = Not dr.HasRows OrElse dr.IsDBNull(0)
 
-            If bIsDbNull.ToString Then
+            If bIsDbNull Then
 
                 txtFieldValue.Text = ""
 
