@@ -6,13 +6,13 @@ Public Class FILE_IO
     Private sConfigFile = Server.MapPath("MobileWebDB_SQLServer.cfg")
     Private sInitConfigFile = Server.MapPath("MobileWebDB_SQLServer_Init.cfg")
     Protected WithEvents SqlConnection1 As System.Data.SqlClient.SqlConnection
-    Private sTablesFields, sSFld, sSvr As String
-    Private sDB, sUser, sPWD, sFld, sM, sCrit, sQ As String
-    Private sTable, sSort, sCrits As String
-    Private nRP, nOp As Integer
-    Private bHID, bNoFltr, bShowPrim As Boolean
+    Private sSelectedField, sServerName As String
+    Private sDatabaseName, sUserName, sPassword, sFieldName, sMode, sCriteria, sSQL As String
+    Private sTableName, sSortField, sCriteriaString As String
+    Private nRecsPerPage, nOperator As Integer
+    Private bHideID, bNoFilter, bShowPrimary As Boolean
 
-    Private Function sSetMode(ByVal sMode As String)
+    Private Function SetMode(ByVal sMode As String)
         Dim sSaveArray As New ArrayList
         If File.Exists(sConfigFile) Then
             Dim objStreamReader As StreamReader = File.OpenText(sConfigFile)
@@ -49,25 +49,25 @@ Public Class FILE_IO
             Try
                 objStreamReader = File.OpenText(sConfigFile)
                 ' Read each line from the file.
-                sM = objStreamReader.ReadLine
-                sSvr = objStreamReader.ReadLine
-                sDB = objStreamReader.ReadLine
-                sUser = objStreamReader.ReadLine
-                sPWD = objStreamReader.ReadLine
-                bShowPrim = objStreamReader.ReadLine
-                bNoFltr = objStreamReader.ReadLine
-                sTable = objStreamReader.ReadLine
-                sFld = objStreamReader.ReadLine
-                sSFld = objStreamReader.ReadLine
-                nOp = objStreamReader.ReadLine
-                sCrit = objStreamReader.ReadLine
-                sCrits = objStreamReader.ReadLine
-                sSort = objStreamReader.ReadLine
-                sQ = objStreamReader.ReadLine
-                nRP = objStreamReader.ReadLine
-                sLineString = "workstation id=" & sSvr & ";packet size=4096;user id=" & sUser & _
-                    ";password=" & sPWD & ";data source=" & sSvr & _
-                    ";persist security info=False;initial catalog=" & sDB
+                sMode = objStreamReader.ReadLine
+                sServerName = objStreamReader.ReadLine
+                sDatabaseName = objStreamReader.ReadLine
+                sUserName = objStreamReader.ReadLine
+                sPassword = objStreamReader.ReadLine
+                bShowPrimary = objStreamReader.ReadLine
+                bNoFilter = objStreamReader.ReadLine
+                sTableName = objStreamReader.ReadLine
+                sFieldName = objStreamReader.ReadLine
+                sSelectedField = objStreamReader.ReadLine
+                nOperator = objStreamReader.ReadLine
+                sCriteria = objStreamReader.ReadLine
+                sCriteriaString = objStreamReader.ReadLine
+                sSortField = objStreamReader.ReadLine
+                sSQL = objStreamReader.ReadLine
+                nRecsPerPage = objStreamReader.ReadLine
+                sLineString = "workstation id=" & sServerName & ";packet size=4096;user id=" & sUserName & _
+                    ";password=" & sPassword & ";data source=" & sServerName & _
+                    ";persist security info=False;initial catalog=" & sDatabaseName
             Catch ex As InvalidCastException
                 Throw New System.Data.StrongTypingException(ex.ToString, ex)
             Finally
@@ -81,13 +81,13 @@ Public Class FILE_IO
     End Function
     Public WriteOnly Property SWITCHMODE() As String
         Set(ByVal Value As String)
-            sSetMode(Value)
+            SetMode(Value)
         End Set
     End Property
 
     Public ReadOnly Property MODE() As String
         Get
-            MODE = sM
+            MODE = sMode
         End Get
     End Property
 
@@ -100,20 +100,20 @@ Public Class FILE_IO
 
     Public ReadOnly Property HIDEID() As String
         Get
-            HIDEID = bHID
+            HIDEID = bHideID
         End Get
     End Property
 
     Public ReadOnly Property SELECTEDFIELD() As String
         Get
-            SELECTEDFIELD = sSFld
+            SELECTEDFIELD = sSelectedField
         End Get
     End Property
 
 
     Public ReadOnly Property RECSPERPAGE() As String
         Get
-            RECSPERPAGE = nRP
+            RECSPERPAGE = nRecsPerPage
         End Get
     End Property
     Public ReadOnly Property CONFIGFILENAME() As String
@@ -124,81 +124,81 @@ Public Class FILE_IO
     End Property
     Public ReadOnly Property SERVERNAME() As String
         Get
-            SERVERNAME = sSvr
+            SERVERNAME = sServerName
         End Get
     End Property
 
     Public ReadOnly Property DATABASENAME() As String
         Get
-            DATABASENAME = sDB
+            DATABASENAME = sDatabaseName
         End Get
     End Property
 
     Public ReadOnly Property USERNAME() As String
         Get
-            USERNAME = sUser
+            USERNAME = sUserName
         End Get
     End Property
 
     Public ReadOnly Property PASSWORD() As String
         Get
-            PASSWORD = sPWD
+            PASSWORD = sPassword
         End Get
     End Property
 
 
     Public ReadOnly Property SHOWPRIMARY() As Boolean
         Get
-            Return bShowPrim
+            Return bShowPrimary
         End Get
     End Property
 
 
     Public ReadOnly Property NOFILTER() As Boolean
         Get
-            Return bNoFltr
+            Return bNoFilter
         End Get
     End Property
 
 
     Public ReadOnly Property TABLENAME() As String
         Get
-            TABLENAME = sTable
+            TABLENAME = sTableName
         End Get
     End Property
 
     Public ReadOnly Property FIELDNAME() As String
         Get
-            FIELDNAME = sFld
+            FIELDNAME = sFieldName
         End Get
     End Property
     Public ReadOnly Property SORTFIELD() As String
         Get
-            SORTFIELD = sSort
+            SORTFIELD = sSortField
         End Get
     End Property
 
     Public ReadOnly Property [OPERATOR]() As Integer
         Get
-            [OPERATOR] = nOp
+            [OPERATOR] = nOperator
         End Get
     End Property
 
     Public ReadOnly Property CRITERIA() As String
         Get
-            CRITERIA = sCrit
+            CRITERIA = sCriteria
         End Get
     End Property
 
     Public ReadOnly Property CRITERIASTRING() As String
         Get
-            CRITERIASTRING = sCrits
+            CRITERIASTRING = sCriteriaString
         End Get
     End Property
 
     Public ReadOnly Property SQL() As String
         Get
-            SQL = sQ
+            SQL = sSQL
         End Get
     End Property
 End Class

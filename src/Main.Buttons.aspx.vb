@@ -137,8 +137,8 @@ Partial Public Class WebForm1
                                             sFieldValues = sFieldValues + sParamName + ","
                                     End Select
 
-                                Catch e2 As Exception
-                                    If e2.Message <> "Object reference not set to an instance of an object." Then
+                                Catch ex As Exception
+                                    If ex.Message <> "Object reference not set to an instance of an object." Then
                                         Response.Write("<script>alert('(3) UNKNOWN ERROR!')</script>")
                                     End If
 
@@ -157,11 +157,11 @@ Partial Public Class WebForm1
                     oConnect.Open()
                     Try
                         i = oCommand.ExecuteNonQuery
-                    Catch e0 As Exception
+                    Catch ex As Exception
                         sFileName = Server.MapPath("Error.dat")
                         oStreamWriter = File.CreateText(sFileName)
                         oStreamWriter.WriteLine(sSQL)
-                        oStreamWriter.WriteLine(e0.Message)
+                        oStreamWriter.WriteLine(ex.Message)
                         oStreamWriter.Close()
                         sFileName = sFileName.Replace("\", "\\")
                         Response.Write("<script>alert('(12) ERROR: Adding Record! Please send the file " + Chr(34) + sFileName + Chr(34) + " for analysis!')</script>")
@@ -263,8 +263,8 @@ Partial Public Class WebForm1
 
                                         sFieldList = sFieldList + "[" + oLabel.Text + "],"
                                         sFieldValues = sFieldValues + CStr(Convert.ToDecimal(oCheckBox.Checked)) + ","
-                                    Catch e12 As Exception
-                                        If e12.Message <> "Object reference not set to an instance of an object." Then
+                                    Catch ex As Exception
+                                        If ex.Message <> "Object reference not set to an instance of an object." Then
                                             Response.Write("<script>alert('(1) UNKNOWN ERROR!')</script>")
                                         End If
                                     End Try
@@ -295,7 +295,7 @@ Partial Public Class WebForm1
                                                         Try
                                                             Dim dtex As Date = CDate(sFieldValue)
 
-                                                        Catch ex11 As Exception
+                                                        Catch ex As Exception
                                                             Response.Write("<script>alert('(5) ERROR: Invalid " + Chr(34) + oLabel.Text + Chr(34) + "!')</script>")
                                                             Exit Sub
 
@@ -310,12 +310,12 @@ Partial Public Class WebForm1
 
                                         End If
 
-                                    Catch e13 As Exception
-                                        If e13.Message <> "Object reference not set to an instance of an object." Then
+                                    Catch ex As Exception
+                                        If ex.Message <> "Object reference not set to an instance of an object." Then
                                             sFileName = Server.MapPath("Error.dat")
                                             oStreamWriter = File.CreateText(sFileName)
                                             oStreamWriter.WriteLine(lblSQL.Text)
-                                            oStreamWriter.WriteLine(e13.Message)
+                                            oStreamWriter.WriteLine(ex.Message)
                                             oStreamWriter.Close()
                                             sFileName = sFileName.Replace("\", "\\")
 
@@ -329,31 +329,31 @@ Partial Public Class WebForm1
                             For Each sKey In hshList.Keys
 
                                 Dim sTableField As String
-                                Dim n As Integer
-                                Dim m As Integer
-                                Dim sValue1 As String
-                                Dim sPrimaryKey1 As String
+                                Dim nOnIndex As Integer
+                                Dim nEqualsIndex As Integer
+                                Dim sLinkValue As String
+                                Dim sLinkColumn As String
 
-                                n = drpSelectedFields2.Items(i).Value.IndexOf(" ON ")
-                                m = drpSelectedFields2.Items(i).Value.IndexOf("=")
+                                nOnIndex = drpSelectedFields2.Items(i).Value.IndexOf(" ON ")
+                                nEqualsIndex = drpSelectedFields2.Items(i).Value.IndexOf("=")
 
                                 sTableField = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf(" ON "))
 
-                                sLookupTable = drpSelectedFields2.Items(i).Value.Substring(n + 4, m - n - 4)
+                                sLookupTable = drpSelectedFields2.Items(i).Value.Substring(nOnIndex + 4, nEqualsIndex - nOnIndex - 4)
                                 sLookupTable = sLookupTable.Substring(sLookupTable.IndexOf(".") + 1)
 
-                                sPrimaryKey1 = sLookupTable.Substring(sLookupTable.IndexOf(".") + 1)
-                                sPrimaryKey1 = sPrimaryKey1.Remove(0, 1)
-                                sPrimaryKey1 = sPrimaryKey1.Remove(sPrimaryKey1.Length - 1, 1)
+                                sLinkColumn = sLookupTable.Substring(sLookupTable.IndexOf(".") + 1)
+                                sLinkColumn = sLinkColumn.Remove(0, 1)
+                                sLinkColumn = sLinkColumn.Remove(sLinkColumn.Length - 1, 1)
 
                                 If sKey = sTableField Then
                                     sFieldList = sFieldList + sLookupTable + ","
-                                    sValue1 = hshList(sKey)
+                                    sLinkValue = hshList(sKey)
 
-                                    Select Case hshFieldType(sPrimaryKey1)
+                                    Select Case hshFieldType(sLinkColumn)
                                         Case OleDb.OleDbType.WChar
-                                            sValue1 = sValue1.Replace("'", "''")
-                                            sFieldValues = sFieldValues + "'" + sValue1 + "',"
+                                            sLinkValue = sLinkValue.Replace("'", "''")
+                                            sFieldValues = sFieldValues + "'" + sLinkValue + "',"
 
                                         Case Else
                                             Dim sParamName As String = "@p" & oInsertCommand.Parameters.Count.ToString
@@ -389,11 +389,11 @@ Partial Public Class WebForm1
                     Catch eAbort As System.Threading.ThreadAbortException
                         '---------------REDIRECT ENDS THE RESPONSE
 
-                    Catch e9 As Exception
+                    Catch ex As Exception
                         sFileName = Server.MapPath("Error.dat")
                         oStreamWriter = File.CreateText(sFileName)
                         oStreamWriter.WriteLine(sSQL)
-                        oStreamWriter.WriteLine(e9.Message)
+                        oStreamWriter.WriteLine(ex.Message)
                         oStreamWriter.Close()
                         sFileName = sFileName.Replace("\", "\\")
                         Response.Write("<script>alert('(9) ERROR: Updating Record! Please send the file " + Chr(34) + sFileName + Chr(34) + " for analysis!')</script>")

@@ -136,7 +136,7 @@ Partial Class WebForm1
             drpSelectedFields2.Items(nFieldDropDownIndex).Value = "[" & drpBaseTables.SelectedValue & "].[" & drpBaseFields.SelectedItem.Text & "]"
             drpCriteria.Items.Add(sField)
             drpSortField2.Items.Add(sField)
-            Session("Basetable") = drpSelectedFields2.Items(0).Value.Substring(1, drpSelectedFields2.Items(0).Value.IndexOf("]") - 1)
+            Session("BaseTable") = drpSelectedFields2.Items(0).Value.Substring(1, drpSelectedFields2.Items(0).Value.IndexOf("]") - 1)
         Else
             Response.Write("<script>alert('" & """" & lstField.ToString & """" & " has already been selected!')</script>")
         End If
@@ -158,12 +158,12 @@ Partial Class WebForm1
     End Sub
 
     Private Sub drpSelectedFields2_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles drpSelectedFields2.SelectedIndexChanged
-        Dim lblFieldVal As String
-        lblFieldVal = drpSelectedFields2.Items(drpSelectedFields2.SelectedIndex).Value
-        If lblFieldVal.StartsWith("[" & Session("BaseTable")) Then
+        Dim sFieldValue As String
+        sFieldValue = drpSelectedFields2.Items(drpSelectedFields2.SelectedIndex).Value
+        If sFieldValue.StartsWith("[" & Session("BaseTable")) Then
             lblLinkedField.Text = ""
-        ElseIf lblFieldVal.IndexOf("=") > 0 Then
-            lblLinkedField.Text = lblFieldVal.Substring(lblFieldVal.IndexOf("=") + 1)
+        ElseIf sFieldValue.IndexOf("=") > 0 Then
+            lblLinkedField.Text = sFieldValue.Substring(sFieldValue.IndexOf("=") + 1)
         Else
             lblLinkedField.Text = ""
         End If
@@ -193,7 +193,7 @@ Partial Class WebForm1
             drpCriteria.Items.Add(sField)
             drpSortField2.Items.Add(sField)
         Next
-        Session("Basetable") = drpBaseTables.SelectedValue
+        Session("BaseTable") = drpBaseTables.SelectedValue
 
     End Sub
 

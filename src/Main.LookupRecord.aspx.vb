@@ -36,8 +36,8 @@ Partial Public Class WebForm1
 
 
         Dim sPrimaryKey As String = CType(Session("PrimaryKeyName"), String)
-        Dim sPrimaryKey2 As String = sPrimaryKey.Substring(sPrimaryKey.IndexOf(".") + 2)
-        sPrimaryKey2 = sPrimaryKey2.Remove(sPrimaryKey2.Length - 1, 1)
+        Dim sPrimaryKeyField As String = sPrimaryKey.Substring(sPrimaryKey.IndexOf(".") + 2)
+        sPrimaryKeyField = sPrimaryKeyField.Remove(sPrimaryKeyField.Length - 1, 1)
 
         Select Case Session("Operation")
             Case "EditLookupRecord"
@@ -45,7 +45,7 @@ Partial Public Class WebForm1
                 'Store the primary key value in Session("Rec_ID" for lookup records
                 Session("Rec_ID") = sRec_ID
 
-                GetFieldTypeAndSize(Session("BaseTable"), sPrimaryKey2, FieldType, FieldSize)
+                GetFieldTypeAndSize(Session("BaseTable"), sPrimaryKeyField, FieldType, FieldSize)
 
                 Select Case FieldType
                     Case OleDbType.Char, OleDbType.WChar, OleDbType.DBTimeStamp
@@ -97,17 +97,17 @@ Partial Public Class WebForm1
                                 Dim myConnection2 As SqlConnection = New SqlConnection(sConnect)
                                 myConnection2.Open()
 
-                                Dim objCommand3 As SqlCommand = New SqlCommand("SELECT " & QuoteIdentifier(lblName) & " FROM " & QuoteIdentifier(tblName) _
+                                Dim objListCommand As SqlCommand = New SqlCommand("SELECT " & QuoteIdentifier(lblName) & " FROM " & QuoteIdentifier(tblName) _
                                     & " ORDER BY " & QuoteIdentifier(lblName), myConnection2)
                                 'Get DropdownList of all Keynumbers from FirstTable
-                                objCommand3.CommandType = CommandType.Text
+                                objListCommand.CommandType = CommandType.Text
 
-                                Dim rsData3 As SqlDataReader
+                                Dim rsList As SqlDataReader
 
-                                rsData3 = objCommand3.ExecuteReader()
+                                rsList = objListCommand.ExecuteReader()
 
-                                Do While rsData3.Read()
-                                    objDropDownBox.Items.Add(rsData3(0))
+                                Do While rsList.Read()
+                                    objDropDownBox.Items.Add(rsList(0))
                                 Loop
 
                                 PlaceHolder1.Controls.Add(objLabel)
@@ -115,7 +115,7 @@ Partial Public Class WebForm1
                                 PlaceHolder1.Controls.Add(objDropDownBox)
                                 PlaceHolder1.Controls.Add(New LiteralControl("<br>"))
 
-                                rsData3.Close()
+                                rsList.Close()
                                 myConnection2.Close()
 
                                 Dim oSelected As ListItem = objDropDownBox.Items.FindByText(rsData.Item(DataCounter).ToString)
@@ -162,7 +162,7 @@ Partial Public Class WebForm1
 
                                 If FieldType = OleDbType.Boolean Then
                                     ' a check box keeps its own size
-                                ElseIf objLabel.Text = sPrimaryKey2 Or FieldType = OleDbType.Variant Or FieldType = OleDbType.Guid Or FieldType = OleDbType.Binary Then
+                                ElseIf objLabel.Text = sPrimaryKeyField Or FieldType = OleDbType.Variant Or FieldType = OleDbType.Guid Or FieldType = OleDbType.Binary Then
                                     objBox.Width = New Unit(50)
                                     objBox.Enabled = False
                                 ElseIf FieldSize >= 255 Then
@@ -193,10 +193,10 @@ Partial Public Class WebForm1
                         End If
 
                     Next
-                Catch ExcepError2 As Exception
+                Catch ex As Exception
                     'Catch other errors here
                     Response.Write("<script>alert('ERROR! " & _
-                        ExcepError2.Message & "')</script>")
+                        ex.Message & "')</script>")
                     Exit Select
                 Finally
                 End Try
@@ -238,17 +238,17 @@ Partial Public Class WebForm1
                                 Dim myConnection2 As SqlConnection = New SqlConnection(sConnect)
                                 myConnection2.Open()
 
-                                Dim objCommand3 As SqlCommand = New SqlCommand("SELECT " & QuoteIdentifier(lblName) & " FROM " & QuoteIdentifier(tblName) _
+                                Dim objListCommand As SqlCommand = New SqlCommand("SELECT " & QuoteIdentifier(lblName) & " FROM " & QuoteIdentifier(tblName) _
                                     & " ORDER BY " & QuoteIdentifier(lblName), myConnection2)
                                 'Get DropdownList of all Keynumbers from FirstTable
-                                objCommand3.CommandType = CommandType.Text
+                                objListCommand.CommandType = CommandType.Text
 
-                                Dim rsData3 As SqlDataReader
+                                Dim rsList As SqlDataReader
 
-                                rsData3 = objCommand3.ExecuteReader()
+                                rsList = objListCommand.ExecuteReader()
 
-                                Do While rsData3.Read()
-                                    objDropDownBox.Items.Add(rsData3(0))
+                                Do While rsList.Read()
+                                    objDropDownBox.Items.Add(rsList(0))
                                 Loop
 
                                 PlaceHolder1.Controls.Add(objLabel)
@@ -256,7 +256,7 @@ Partial Public Class WebForm1
                                 PlaceHolder1.Controls.Add(objDropDownBox)
                                 PlaceHolder1.Controls.Add(New LiteralControl("<br>"))
 
-                                rsData3.Close()
+                                rsList.Close()
                                 myConnection2.Close()
                             Else
                                 objLabel.ID = "objLabel" & iCount.ToString
@@ -307,10 +307,10 @@ Partial Public Class WebForm1
                         End If
                     Next
 
-                Catch ExcError As Exception
+                Catch ex As Exception
 
                     Response.Write("<script>alert('ERROR! " & _
-                        ExcError.Message & "')</script>")
+                        ex.Message & "')</script>")
 
                 Finally
                 End Try

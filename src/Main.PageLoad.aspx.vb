@@ -494,18 +494,18 @@ Partial Public Class WebForm1
     End Sub
 
     Private Sub Filter()
-        Dim isb As New System.Text.StringBuilder(txtCriteria.Text)
+        Dim sbCriteria As New System.Text.StringBuilder(txtCriteria.Text)
         sCriteriaS = "[" + drpSelectedFields.SelectedValue + "]"
-        isb.Replace("'", "''")
+        sbCriteria.Replace("'", "''")
         Select Case drpOperator.SelectedIndex
             Case 0
-                sCriteriaS += " = '" + isb.ToString + "'"
+                sCriteriaS += " = '" + sbCriteria.ToString + "'"
             Case 1
-                sCriteriaS += " LIKE '" + isb.ToString + "%'"
+                sCriteriaS += " LIKE '" + sbCriteria.ToString + "%'"
             Case 2
-                sCriteriaS += " LIKE '%" + isb.ToString + "'"
+                sCriteriaS += " LIKE '%" + sbCriteria.ToString + "'"
             Case 3
-                sCriteriaS += " LIKE '%" + isb.ToString + "%'"
+                sCriteriaS += " LIKE '%" + sbCriteria.ToString + "%'"
         End Select
         Session.Item("CriteriaS") = sCriteriaS
     End Sub

@@ -174,7 +174,7 @@ Partial Public Class WebForm1
     Private Function LoadSQL() As Boolean
 
         Dim I As Integer
-        Dim ITEMS, sTxt, sSortField, sSortField2 As String
+        Dim sItem, sLine, sFieldText, sFieldValue As String
         Dim lstItem As System.Web.UI.WebControls.ListItem
         Dim reader As StreamReader
         Dim fileName As String = MapLookupFile(drpLookupList.SelectedValue & ".sql")
@@ -203,35 +203,35 @@ Partial Public Class WebForm1
                 Try
                     iCount = reader.ReadLine
                     For I = 1 To iCount
-                        sTxt = reader.ReadLine
+                        sLine = reader.ReadLine
 
-                        sSortField = sTxt.Substring(0, sTxt.IndexOf(","))
-                        sSortField2 = sTxt.Substring(sTxt.IndexOf(",") + 1)
+                        sFieldText = sLine.Substring(0, sLine.IndexOf(","))
+                        sFieldValue = sLine.Substring(sLine.IndexOf(",") + 1)
 
-                        drpSelectedFields2.Items.Add(sSortField)
-                        iIndex = drpSelectedFields2.Items.IndexOf(drpSelectedFields2.Items.FindByText(sSortField))
-                        drpSelectedFields2.Items(iIndex).Value = sSortField2
+                        drpSelectedFields2.Items.Add(sFieldText)
+                        iIndex = drpSelectedFields2.Items.IndexOf(drpSelectedFields2.Items.FindByText(sFieldText))
+                        drpSelectedFields2.Items(iIndex).Value = sFieldValue
 
-                        drpCriteria.Items.Add(sSortField)
-                        drpSortField2.Items.Add(sSortField)
+                        drpCriteria.Items.Add(sFieldText)
+                        drpSortField2.Items.Add(sFieldText)
                     Next
                     chkCriteria.Checked = reader.ReadLine
-                    ITEMS = reader.ReadLine
-                    lstItem = drpCriteria.Items.FindByText(ITEMS)
+                    sItem = reader.ReadLine
+                    lstItem = drpCriteria.Items.FindByText(sItem)
                     If lstItem Is Nothing Then
                         drpCriteria.SelectedIndex = 0
                     Else
-                        drpCriteria.SelectedValue = ITEMS
+                        drpCriteria.SelectedValue = sItem
                     End If
                     drpOperator2.SelectedIndex = reader.ReadLine
                     txtCriteria2.Text = reader.ReadLine
                     chkSortField.Checked = reader.ReadLine
-                    ITEMS = reader.ReadLine
-                    lstItem = drpCriteria.Items.FindByText(ITEMS)
+                    sItem = reader.ReadLine
+                    lstItem = drpCriteria.Items.FindByText(sItem)
                     If lstItem Is Nothing Then
                         drpSortField2.SelectedIndex = 0
                     Else
-                        drpSortField2.SelectedValue = ITEMS
+                        drpSortField2.SelectedValue = sItem
                     End If
                     txtCriteriaBox.Text = reader.ReadLine
                     chkGoToLast.Checked = reader.ReadLine
@@ -257,7 +257,7 @@ Partial Public Class WebForm1
                 Return False
             End If
 
-            Session("Basetable") = drpSelectedFields2.Items(0).Value.Substring(1, drpSelectedFields2.Items(0).Value.IndexOf("]") - 1)
+            Session("BaseTable") = drpSelectedFields2.Items(0).Value.Substring(1, drpSelectedFields2.Items(0).Value.IndexOf("]") - 1)
             lblMode.Text = "Look-Up Mode (" & txtLookupList.Text & ")"
 
             Return True
@@ -293,7 +293,7 @@ Partial Public Class WebForm1
         sPKName = Session("PrimaryKeyName")
         conn.Open()
 
-        GetFieldTypeAndSize(sTable, sPKName, FieldSize, FieldType)
+        GetFieldTypeAndSize(sTable, sPKName, FieldType, FieldSize)
         sSQL = "SELECT * FROM [" & sTable & "] WHERE " & sPKName & "=@Rec_ID"
 
         cmd = New SqlCommand(sSQL, conn)
@@ -399,33 +399,33 @@ Partial Public Class WebForm1
 
 #End Region
 
-    Private Sub GetFieldTypeAndSize(ByVal sT As String, ByVal sF As String, ByRef nFt As Integer, ByRef nFs As Integer)
+    Private Sub GetFieldTypeAndSize(ByVal sTable As String, ByVal sField As String, ByRef nFieldType As Integer, ByRef nFieldSize As Integer)
 
         Dim cn As New OleDb.OleDbConnection
         Dim I As Integer
         Dim dtSchema As DataTable
         cn.ConnectionString = Session("ConnectString2")
         cn.Open()
-        dtSchema = cn.GetOleDbSchemaTable(OleDb.OleDbSchemaGuid.Columns, New Object() {Nothing, Nothing, sT, Nothing})
+        dtSchema = cn.GetOleDbSchemaTable(OleDb.OleDbSchemaGuid.Columns, New Object() {Nothing, Nothing, sTable, Nothing})
         For I = 0 To dtSchema.Rows.Count - 1
-            If sF = dtSchema.Rows(I).Item("COLUMN_NAME").ToString Then
-                nFt = dtSchema.Rows(I).Item("DATA_TYPE")
+            If sField = dtSchema.Rows(I).Item("COLUMN_NAME").ToString Then
+                nFieldType = dtSchema.Rows(I).Item("DATA_TYPE")
                 If dtSchema.Rows(I).Item(13).ToString = "" Then
-                    nFs = 15
+                    nFieldSize = 15
                     Exit For
                 End If
-                nFs = Convert.ToInt32(dtSchema.Rows(I).Item(13))
-                If nFs > 255 Then
-                    If nFt = OleDb.OleDbType.Variant Or nFt = OleDb.OleDbType.Guid Or nFt = OleDb.OleDbType.Binary Then
-                        nFs = 0
+                nFieldSize = Convert.ToInt32(dtSchema.Rows(I).Item(13))
+                If nFieldSize > 255 Then
+                    If nFieldType = OleDb.OleDbType.Variant Or nFieldType = OleDb.OleDbType.Guid Or nFieldType = OleDb.OleDbType.Binary Then
+                        nFieldSize = 0
                     Else
-                        nFs = 255
+                        nFieldSize = 255
                     End If
                 End If
                 Exit For
             End If
         Next
-        hshFieldType(sF) = nFt
+        hshFieldType(sField) = nFieldType
         cn.Close()
 
     End Sub

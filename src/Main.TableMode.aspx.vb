@@ -365,14 +365,14 @@ Partial Public Class WebForm1
 
     Private Sub BindDataGrid()
 
-        Dim I As Integer, Str1 As String
+        Dim I As Integer, sFieldList As String
         Dim nColumn As Integer
         Dim Cmd As SqlCommand
         Dim cn As SqlConnection
         Dim da As SqlDataAdapter
         Dim ds As DataSet
 
-        Dim nPageOffset As Integer
+        Dim nResetFirstPage As Integer
 
         Dim sPrimaryKeyName As String = Session("PrimaryKeyName")
 
@@ -396,7 +396,7 @@ Partial Public Class WebForm1
 
         'Determine whether table primary key is being displayed
         If bTableSwitch Then
-            Str1 = " [" & Replace(sPrimaryKeyName, "]", "]]") & "]," 'Need primary key for Update and Entire Record data retrieval
+            sFieldList = " [" & Replace(sPrimaryKeyName, "]", "]]") & "]," 'Need primary key for Update and Entire Record data retrieval
             drpSelectedFields.Items.Clear()
             Session("PrimaryKeyOrdinal") = 0
             drpSelectedFields.Items.Add(sPrimaryKeyName)
@@ -413,11 +413,11 @@ Partial Public Class WebForm1
                 End If
             Next
 
-            Str1 = Str1 & "[" & Replace(Me.drpColumns.Items(nColumn).Text, "]", "]]") & "]"
+            sFieldList = sFieldList & "[" & Replace(Me.drpColumns.Items(nColumn).Text, "]", "]]") & "]"
         Else
-            Str1 = " [" & Replace(drpSelectedFields.Items(0).Text, "]", "]]") & "]"
+            sFieldList = " [" & Replace(drpSelectedFields.Items(0).Text, "]", "]]") & "]"
             For I = 1 To drpSelectedFields.Items.Count - 1
-                Str1 = Str1 & ",[" & Replace(drpSelectedFields.Items(I).Text, "]", "]]") & "] "
+                sFieldList = sFieldList & ",[" & Replace(drpSelectedFields.Items(I).Text, "]", "]]") & "] "
             Next
 
         End If
@@ -425,15 +425,15 @@ Partial Public Class WebForm1
 
         If chkNoFilter.Checked = True Or sCriteriaS = "" Then
             If bTableSwitch Then
-                sSQL = "SELECT " & Str1 & " FROM [" & Replace(drpTables.SelectedValue, "]", "]]") & "] ORDER BY [" & Replace(sPrimaryKeyName, "]", "]]") & "]"
+                sSQL = "SELECT " & sFieldList & " FROM [" & Replace(drpTables.SelectedValue, "]", "]]") & "] ORDER BY [" & Replace(sPrimaryKeyName, "]", "]]") & "]"
             Else
-                sSQL = "SELECT " & Str1 & " FROM [" & Replace(drpTables.SelectedValue, "]", "]]") & "] ORDER BY [" & Replace(drpSortField.SelectedValue, "]", "]]") & "]"
+                sSQL = "SELECT " & sFieldList & " FROM [" & Replace(drpTables.SelectedValue, "]", "]]") & "] ORDER BY [" & Replace(drpSortField.SelectedValue, "]", "]]") & "]"
             End If
         Else
             If bTableSwitch Then
-                sSQL = "SELECT " & Str1 & " FROM [" & Replace(drpTables.SelectedValue, "]", "]]") & "] WHERE " & sCriteriaS & " ORDER BY [" & Replace(sPrimaryKeyName, "]", "]]") & "]"
+                sSQL = "SELECT " & sFieldList & " FROM [" & Replace(drpTables.SelectedValue, "]", "]]") & "] WHERE " & sCriteriaS & " ORDER BY [" & Replace(sPrimaryKeyName, "]", "]]") & "]"
             Else
-                sSQL = "SELECT " & Str1 & " FROM [" & Replace(drpTables.SelectedValue, "]", "]]") & "] WHERE " & sCriteriaS & " ORDER BY [" & Replace(drpSortField.SelectedValue, "]", "]]") & "]"
+                sSQL = "SELECT " & sFieldList & " FROM [" & Replace(drpTables.SelectedValue, "]", "]]") & "] WHERE " & sCriteriaS & " ORDER BY [" & Replace(drpSortField.SelectedValue, "]", "]]") & "]"
             End If
         End If
 
@@ -456,14 +456,14 @@ Partial Public Class WebForm1
             sError = sError.Replace("\", "\\")
 
             If ex.Message.StartsWith("Invalid CurrentPageIndex value") Then
-                nPageOffset = 1
+                nResetFirstPage = 1
             Else
                 Response.Write("<script>alert('(16) ERROR: Problem binding data source to datagrid! See """ & sError & """ for more information')</script>")
                 Exit Sub
             End If
         End Try
 
-        If nPageOffset = 1 Then
+        If nResetFirstPage = 1 Then
             Try
                 DataGrid1.CurrentPageIndex = 0
                 DataGrid1.DataBind()

@@ -23,7 +23,7 @@ Partial Public Class WebForm1
 
                 Dim FieldLength, FieldSize As Integer
                 Dim cmdUpdate As SqlClient.SqlCommand
-                Dim DbRn As Long
+                Dim lRowsAffected As Long
                 Dim ConStr As String
 
 
@@ -125,11 +125,11 @@ Partial Public Class WebForm1
                     '-------------------------------------------------- Execute the Update -------------------------------------------------------
 
                     Try
-                        DbRn = cmdUpdate.ExecuteNonQuery()
+                        lRowsAffected = cmdUpdate.ExecuteNonQuery()
                     Catch ex As Exception
                         ' A refused update changes no row and is reported below.
                     End Try
-                    If DbRn <> 1 Then
+                    If lRowsAffected <> 1 Then
                         Response.Write("<script>alert('(4) ERROR: Updating Record!')</script>")
                     End If
 
@@ -155,7 +155,7 @@ Partial Public Class WebForm1
 
                 Dim objLabel2 As Label
                 Dim objList As DropDownList
-                Dim sConStr, sKey, sTemp3 As String
+                Dim sConStr, sKey, sLookupTable As String
                 Dim i As Integer
                 Dim dt As DataTable
                 Dim cn2 As SqlClient.SqlConnection
@@ -170,7 +170,7 @@ Partial Public Class WebForm1
 
                 Dim lookupKey As String
                 Dim LookupHash As Hashtable
-                Dim ConName As String
+                Dim sLinkedField As String
                 Dim sqlParams As New Hashtable
 
                 lookupKey = sKeyName.Substring(sKeyName.IndexOf(".") + 2) 'Extract only the look-up key part
@@ -186,13 +186,13 @@ Partial Public Class WebForm1
                     If Not drpSelectedFields2.Items(i).Text.StartsWith("[" & Session("BaseTable")) Then
                         '---------------------------------------------------- Get corresponding field -----------------------------------------------------------
                         objList = CType(Page.FindControl("objBox" + i.ToString), DropDownList)
-                        sTemp3 = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf("]") + 1)
-                        ConName = drpSelectedFields2.Items(i).Value.Substring(drpSelectedFields2.Items(i).Value.IndexOf("]") + 2)
+                        sLookupTable = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf("]") + 1)
+                        sLinkedField = drpSelectedFields2.Items(i).Value.Substring(drpSelectedFields2.Items(i).Value.IndexOf("]") + 2)
 
                         '-------------------------------------------------- Open the connection and get table name ---------------------------------------
                         cn.ConnectionString = Session("ConnectString2")
                         cn.Open()
-                        dt = cn.GetOleDbSchemaTable(System.Data.OleDb.OleDbSchemaGuid.Primary_Keys, New Object() {sDatabase, "dbo", sTemp3.Trim("["c, "]"c)})
+                        dt = cn.GetOleDbSchemaTable(System.Data.OleDb.OleDbSchemaGuid.Primary_Keys, New Object() {sDatabase, "dbo", sLookupTable.Trim("["c, "]"c)})
 
                         '------------------------------------------------- Extract data ------------------------------------------------------
 
@@ -202,13 +202,13 @@ Partial Public Class WebForm1
                             Dim selectedValue As String = objList.SelectedValue.Replace("'", "''")
 
 
-                            sSQL = "SELECT [" & pkname & "] FROM " & sTemp3 & " WHERE " & ConName & "='" & selectedValue & "'"
+                            sSQL = "SELECT [" & pkname & "] FROM " & sLookupTable & " WHERE " & sLinkedField & "='" & selectedValue & "'"
                             cmdSelect = New SqlClient.SqlCommand(sSQL, cn2)
                             cmdSelect.CommandType = CommandType.Text
                             cn2.Open()
                             result = cmdSelect.ExecuteReader
                             result.Read()
-                            LookupHash.Item(sTemp3) = result.Item(0)
+                            LookupHash.Item(sLookupTable) = result.Item(0)
                             cn2.Close()
 
                             '------------------------------------ Print an error message if table doesn't have a primary key ------------------------
@@ -298,9 +298,9 @@ Partial Public Class WebForm1
                     Else
                         '------------------------------- Parse the values -------------------------------------------
                         For Each sKey In LookupHash.Keys
-                            sTemp3 = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf(" ON "))
+                            sLookupTable = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf(" ON "))
 
-                            If sKey = sTemp3 Then
+                            If sKey = sLookupTable Then
                                 sSQL = sSQL + drpSelectedFields2.Items(i).Text.Substring(drpSelectedFields2.Items(i).Text.IndexOf(".") + 1) + "="
                                 newText = LookupHash.Item(sKey)
 
@@ -374,14 +374,14 @@ Partial Public Class WebForm1
         Dim dt As DataTable
         Dim result As SqlClient.SqlDataReader
 
-        Dim Main_key, Main_id As String
+        Dim sKeyName, lookupKey As String
 
 
         '--------------------------------------- Get Table name ----------------------------------------
 
-        Main_key = Session("PrimaryKeyName")
-        Main_id = Main_key.Substring(Main_key.IndexOf(".") + 2) 'Extract only the look-up key part
-        Main_id = Main_id.Remove(Main_id.Length - 1, 1)
+        sKeyName = Session("PrimaryKeyName")
+        lookupKey = sKeyName.Substring(sKeyName.IndexOf(".") + 2) 'Extract only the look-up key part
+        lookupKey = lookupKey.Remove(lookupKey.Length - 1, 1)
 
         '------------------------------------------------- Retrieve Lookup Entries -----------------------------------------------------------------
 
@@ -390,21 +390,21 @@ Partial Public Class WebForm1
         Dim i As Integer
         Dim objLabel2 As Label
         Dim objList As DropDownList
-        Dim ConName As String
-        Dim sTemp3 As String
+        Dim sLinkedField As String
+        Dim sLookupTable As String
 
         For i = 0 To drpSelectedFields2.Items.Count - 1 'Select all looked-up tables
             If Not drpSelectedFields2.Items(i).Text.StartsWith("[" & Session("BaseTable")) Then
 
                 '---------------------------------------------------- Get corresponding field -----------------------------------------------------------
                 objList = CType(Page.FindControl("objBox" + i.ToString), DropDownList)
-                sTemp3 = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf("]") + 1)
-                ConName = drpSelectedFields2.Items(i).Value.Substring(drpSelectedFields2.Items(i).Value.IndexOf("]") + 2)
+                sLookupTable = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf("]") + 1)
+                sLinkedField = drpSelectedFields2.Items(i).Value.Substring(drpSelectedFields2.Items(i).Value.IndexOf("]") + 2)
 
                 '-------------------------------------------------- Open the connection and get table name ---------------------------------------
                 cn.ConnectionString = Session("ConnectString2")
                 cn.Open()
-                dt = cn.GetOleDbSchemaTable(System.Data.OleDb.OleDbSchemaGuid.Primary_Keys, New Object() {sDatabase, "dbo", sTemp3.Trim("["c, "]"c)})
+                dt = cn.GetOleDbSchemaTable(System.Data.OleDb.OleDbSchemaGuid.Primary_Keys, New Object() {sDatabase, "dbo", sLookupTable.Trim("["c, "]"c)})
 
 
                 '------------------------------------------------- Extract data ------------------------------------------------------
@@ -415,13 +415,13 @@ Partial Public Class WebForm1
                     Dim selectedValue As String = objList.SelectedValue.Replace("'", "''")
 
 
-                    sSQL = "SELECT [" & pkname & "] FROM " & sTemp3 & " WHERE " & ConName & "='" & selectedValue & "'"
+                    sSQL = "SELECT [" & pkname & "] FROM " & sLookupTable & " WHERE " & sLinkedField & "='" & selectedValue & "'"
                     cmdSelect = New SqlClient.SqlCommand(sSQL, cn2)
                     cmdSelect.CommandType = CommandType.Text
                     cn2.Open()
                     result = cmdSelect.ExecuteReader
                     result.Read()
-                    LookupHash.Item(sTemp3) = result.Item(0)
+                    LookupHash.Item(sLookupTable) = result.Item(0)
                     cn2.Close()
 
                     '------------------------------------ Print an error message if table doesn't have a primary key ------------------------
@@ -436,10 +436,10 @@ Partial Public Class WebForm1
 
         Next
 
-        Dim key, sTemp5 As String
+        Dim key, sTableField As String
         Dim FieldNames As String
         Dim FieldValues As String
-        Dim FieldDimension As Integer
+        Dim FieldSize As Integer
         Dim fvalue As TextBox
         Dim FieldType As Integer
         Dim chkbox As CheckBox
@@ -479,14 +479,14 @@ Partial Public Class WebForm1
                             If fvalue.Text <> "" Then
                                 newText = fvalue.Text
 
-                                If Main_id <> objLabel2.Text Then
+                                If lookupKey <> objLabel2.Text Then
                                     FieldNames = FieldNames + "[" + objLabel2.Text + "],"
 
                                     Select Case hshFieldType(objLabel2.Text)
                                         '-------------------------------------------- CHAR AND VARCHAR -------------------------------------------------------
                                         Case OleDb.OleDbType.Char, OleDb.OleDbType.WChar, OleDb.OleDbType.DBTimeStamp
-                                            GetFieldTypeAndSize(Session("BaseTable"), objLabel2.Text, FieldType, FieldDimension)
-                                            If newText.Length >= FieldDimension Then newText = newText.Substring(0, FieldDimension)
+                                            GetFieldTypeAndSize(Session("BaseTable"), objLabel2.Text, FieldType, FieldSize)
+                                            If newText.Length >= FieldSize Then newText = newText.Substring(0, FieldSize)
 
                                             FieldValues = FieldValues + "@p" + i.ToString + ","
                                             sqlParams("@p" + i.ToString) = newText
@@ -531,17 +531,17 @@ Partial Public Class WebForm1
             Else
                 '------------------------------- Parse the values -------------------------------------------
                 For Each key In LookupHash.Keys
-                    Dim posEnd, posStart As Integer
-                    posEnd = drpSelectedFields2.Items(i).Value.IndexOf(" ON ")
-                    posStart = drpSelectedFields2.Items(i).Value.IndexOf("=")
-                    sTemp5 = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf(" ON "))
+                    Dim nOnIndex, nEqualsIndex As Integer
+                    nOnIndex = drpSelectedFields2.Items(i).Value.IndexOf(" ON ")
+                    nEqualsIndex = drpSelectedFields2.Items(i).Value.IndexOf("=")
+                    sTableField = drpSelectedFields2.Items(i).Value.Substring(0, drpSelectedFields2.Items(i).Value.IndexOf(" ON "))
 
 
-                    sTemp3 = drpSelectedFields2.Items(i).Value.Substring(posEnd + 4, posStart - posEnd - 4)
-                    sTemp3 = sTemp3.Substring(sTemp3.IndexOf(".") + 1)
+                    sLookupTable = drpSelectedFields2.Items(i).Value.Substring(nOnIndex + 4, nEqualsIndex - nOnIndex - 4)
+                    sLookupTable = sLookupTable.Substring(sLookupTable.IndexOf(".") + 1)
 
-                    If key = sTemp5 Then
-                        FieldNames = FieldNames + sTemp3 + ","
+                    If key = sTableField Then
+                        FieldNames = FieldNames + sLookupTable + ","
                         newText = LookupHash.Item(key)
 
                         '----------------------------------- The value is passed to the command as a parameter ------------------------------------------------------------------

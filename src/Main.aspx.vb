@@ -363,7 +363,7 @@ Partial Public Class WebForm1
         Dim oCon As SqlConnection
 
         Dim oFieldType As Object
-        Dim sTempFieldType As String
+        Dim sFieldTypeName As String
 
         hshFieldType = CType(Session("hshFieldType"), Hashtable)
         hshRetCol = CType(Session("hshRetCol"), Hashtable)
@@ -377,19 +377,19 @@ Partial Public Class WebForm1
 
             If oFieldType = OleDbType.Variant Then
 
-                sTempFieldType = "sql_variant"
+                sFieldTypeName = "sql_variant"
 
             ElseIf oFieldType = OleDbType.Guid Then
 
-                sTempFieldType = "unique_identifier"
+                sFieldTypeName = "unique_identifier"
 
             ElseIf oFieldType = OleDbType.Binary Then
 
-                sTempFieldType = "binary"
+                sFieldTypeName = "binary"
 
             End If
 
-            Response.Write("<script>alert('Cannot Edit " & sTempFieldType & " field type!')</script>")
+            Response.Write("<script>alert('Cannot Edit " & sFieldTypeName & " field type!')</script>")
             ' Leaves before EditItemIndex is set, so the grid is not put in edit mode.
             Exit Sub
 
