@@ -87,7 +87,7 @@ Namespace Global.System.Data.OleDb
             Return dt
         End Function
 
-        ' The numbers the provider gives SQL Server's types (DBTYPE values, which OleDbType shares).
+        ' The OleDbType the provider gives each of SQL Server's types (its DBTYPE value).
         Private Shared Function OleDbTypeOf(ByVal sType As String) As Integer
             Select Case sType.ToLowerInvariant()
                 Case "smallint" : Return OleDbType.SmallInt
